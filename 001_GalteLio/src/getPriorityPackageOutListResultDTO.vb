@@ -1,0 +1,36 @@
+''' <summary>
+''' One row of the priority outgoing-parcel list. Every field, stage times included, is a String, so
+''' values pass through as text with no parsing, and unset fields stay Nothing.
+''' </summary>
+Public Class getPriorityPackageOutListResultDTO
+
+    Public Property CCOMPANY_ID As String
+    Public Property CPROPERTY_ID As String
+    Public Property CREFERENCE_NO As String
+    Public Property CBUILDING_NAME As String
+    Public Property CUNIT_ID As String
+    Public Property CTENANT_ID As String
+    Public Property CSENDER_NAME As String
+    Public Property CPOSITION_NAME As String
+    Public Property CPACKAGE_CATEGORY_ID As String
+    Public Property CPACKAGE_CATEGORY_NAME As String
+    ''' <summary>
+    ''' Each handover stage, and the cancellation, carries its own time, by and note fields.
+    ''' </summary>
+    Public Property CTOWER_DPT_TIME As String
+    Public Property CTOWER_DPT_BY As String
+    Public Property CTOWER_DPT_NOTE As String
+    Public Property CCENTRAL_DPT_TIME As String
+    Public Property CCENTRAL_DPT_BY As String
+    Public Property CCENTRAL_DPT_NOTE As String
+    Public Property CEXPEDITION_DPT_TIME As String
+    Public Property CEXPEDITION_DPT_BY As String
+    Public Property CEXPEDITION_DPT_NOTE As String
+    Public Property CCANCEL_TIME As String
+    Public Property CCANCEL_BY As String
+    Public Property CCANCEL_NOTE As String
+    Public Property CTRANSACTION_STATUS_CODE As String
+    Public Property CTRANSACTION_STATUS_NAME As String
+
+
+End Class

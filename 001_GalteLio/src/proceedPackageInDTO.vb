@@ -1,0 +1,13 @@
+Public Class proceedPackageInDTO
+    Public Property CPROPERTY_ID As String
+    Public Property CREFERENCE_NO As String
+    Public Property CBUILDING_ID As String
+    Public Property CUNIT_ID As String
+    Public Property CPOSITION_NAME As String
+    Public Property CNOTE As String
+    Public Property CUPDATE_BY As String
+    ''' <summary>
+    ''' Base64 in JSON; stays Nothing when the request leaves it out.
+    ''' </summary>
+    Public Property OPHOTO As Byte()
+End Class

@@ -1,0 +1,29 @@
+using System.Net;
+using System.Net.Http;
+using System.Threading;
+using System.Threading.Tasks;
+using System.Web.Http;
+
+namespace R_AuthProviderCommon.Attributes
+{
+    public class AuthorizationFailureResult : IHttpActionResult
+    {
+        public string ReasonPhrase { get; }
+        public HttpRequestMessage Request { get; }
+
+        public AuthorizationFailureResult(string reasonPhrase, HttpRequestMessage request)
+        {
+            ReasonPhrase = reasonPhrase;
+            Request = request;
+        }
+
+        public Task<HttpResponseMessage> ExecuteAsync(CancellationToken cancellationToken)
+        {
+            return Task.FromResult(new HttpResponseMessage(HttpStatusCode.Unauthorized)
+            {
+                RequestMessage = Request,
+                ReasonPhrase = ReasonPhrase
+            });
+        }
+    }
+}

@@ -1,0 +1,7 @@
+namespace R_AuthProviderCommon.Interfaces
+{
+    public interface R_IAuthService
+    {
+        string GetClientSecret(string pcClientId);
+    }
+}
