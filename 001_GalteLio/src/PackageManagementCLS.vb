@@ -1309,7 +1309,7 @@ Public Class PackageManagementCLS
             ' the empty list created above, so without this check PS001 would be added too.
             If Not loEx.Haserror Then
                 If loListRtn.Count = 0 Then
-                    loEx.Add(R_Utility.R_GetError(GetType(Resources_Dummy_Class), "PS001"))
+                    loEx.Add(R_Utility.R_GetError(GetType(RSP_PM_VALIDATE_DETAIL_PACKAGE_INResources.Resources_Dummy_Class), "PS001"))
                 End If
             End If
 

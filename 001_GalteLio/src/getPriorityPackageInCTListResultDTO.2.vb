@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Each handover stage (central, tower, tenant) has its own time, by and note trio.
 ''' </summary>
-Public Class getPriorityPackageInCTListResultDTO
+Partial Public Class getPriorityPackageInCTListResultDTO
 
     Public Property CCOMPANY_ID As String
 

@@ -3,12 +3,8 @@ Imports System.ComponentModel.DataAnnotations
 ''' <summary>
 ''' Fields match the unversioned result one for one, so both produce the same JSON.
 ''' </summary>
-Public Class getPriorityPackageInCTListResultDTO_V2
-    Public Property CREFERENCE_NO As String
+Partial Public Class getPriorityPackageInCTListResultDTO_V2
     Public Property CTRANSACTION_STATUS As String
-    Public Property CTRANSACTION_STATUS_NAME As String
-    Public Property CTOWER_DPT_TIME As String
-    Public Property CTOWER_DPT_BY As String
     Public Property CTOWER_STORAGE_ID As String
     Public Property CTOWER_NOTE As String
     Public Property LMODIFY As Boolean
@@ -22,12 +18,8 @@ Public Class getPriorityPackageInCTListResultDTO_V2
 
 End Class
 
-Public Class getPriorityPackageInCTListResultDTO
-    Public Property CREFERENCE_NO As String
+Partial Public Class getPriorityPackageInCTListResultDTO
     Public Property CTRANSACTION_STATUS As String
-    Public Property CTRANSACTION_STATUS_NAME As String
-    Public Property CTOWER_DPT_TIME As String
-    Public Property CTOWER_DPT_BY As String
     Public Property CTOWER_STORAGE_ID As String
     Public Property CTOWER_NOTE As String
     Public Property LMODIFY As Boolean

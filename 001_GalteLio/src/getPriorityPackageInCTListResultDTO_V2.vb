@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Same fields as getPriorityPackageInCTListResultDTO, plus the category priority at the end.
 ''' </summary>
-Public Class getPriorityPackageInCTListResultDTO_V2
+Partial Public Class getPriorityPackageInCTListResultDTO_V2
 
     Public Property CCOMPANY_ID As String
 

@@ -1669,7 +1669,7 @@ Public Class v2_PackageManagementCLS
             ' added only when the call succeeded and returned zero rows.
             If Not loEx.Haserror Then
                 If loRes.Count = 0 Then
-                    loEx.Add(R_Utility.R_GetError(GetType(Resources_Dummy_Class), "PS001"))
+                    loEx.Add(R_Utility.R_GetError(GetType(RSP_PM_VALIDATE_DETAIL_PACKAGE_INResources.Resources_Dummy_Class), "PS001"))
                 End If
             End If
         Catch ex As Exception

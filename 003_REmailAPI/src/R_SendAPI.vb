@@ -264,7 +264,7 @@ Finally_Command:
 
         Try
             Logger.Log.Debug("prepare email client")
-            loClient = New SendGridClient(_EmailAPIKey)
+            loClient = New SendGridClient(_EmailAPIKey, ConfigurationManager.AppSettings("SENDGRID_HOST"))
 
             Logger.Log.Debug("prepare email message")
             loMail = New EmailAddress(poEmailDTO.CEMAIL_FROM.Trim)

@@ -1,6 +1,6 @@
 Imports R_Common
 Imports System.Web.Http
-Imports GalteLio.PackageManagementBack
+Imports PackageManagementBack = GalteLio
 
 Namespace Controllers
     <RoutePrefix("api/PMI00100")>

@@ -478,7 +478,7 @@ namespace R_AuthProviderCommon.Helpers
                 {
                     var overrideValue = prop.GetValue(overrideParams);
                     var defaultValue = prop.GetValue(defaultParams);
-                    prop.SetValue(mergedParams, overrideValue ?? defaultValue);
+                    if ((overrideValue ?? defaultValue) != null) prop.SetValue(mergedParams, overrideValue ?? defaultValue);
                 }
             }
             return mergedParams;

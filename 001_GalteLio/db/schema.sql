@@ -1,0 +1,12 @@
+-- Tables that the web app's own code reads directly (values always go in as parameters).
+
+-- Public API clients: TokenManagementBack checks their credentials and gives the customer and
+-- application that a client id belongs to.
+CREATE TABLE IF NOT EXISTS PUBLIC_API_CLIENT (
+    CCLIENT_ID       VARCHAR(50)  NOT NULL,
+    CCUSTOMER_ID     VARCHAR(50)  NOT NULL,
+    CCLIENT_SECRET   VARCHAR(255) NOT NULL,
+    CAPPLICATION_ID  VARCHAR(50)  NOT NULL,
+    LACTIVE          BIT          NOT NULL DEFAULT 1,
+    PRIMARY KEY (CCLIENT_ID, CCUSTOMER_ID)
+);
