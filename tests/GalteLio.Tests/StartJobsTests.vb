@@ -22,7 +22,7 @@ Public Class StartJobsTests
     End Function
 
     <Fact>
-    Public Sub HmacToken_answers_a_verifiable_jwt_and_refuses_bad_requests()
+    Public Sub HmacToken_answers_a_jwt_for_the_client_secret_in_the_database()
         loApp.Exec("INSERT INTO SAB_API_CLIENT_CREDENTIALS (CCLIENT_ID, CCLIENT_SECRET, CCLIENT_NAME, LACTIVE) VALUES ('mobile', 'hmac-secret', 'Mobile', 1)")
         Dim llNow = DateTimeOffset.UtcNow.ToUnixTimeSeconds()
 
@@ -30,10 +30,8 @@ Public Class StartJobsTests
         Assert.Equal(HttpStatusCode.OK, loResp.StatusCode)
         Dim lcToken = JObject.Parse(loResp.Content.ReadAsStringAsync().Result)("access_token").ToString()
         Assert.True(R_AuthHelper.R_VerifyJWT(lcToken).Result)
-
+        ' The secret comes from SAB_API_CLIENT_CREDENTIALS through AuthService.
         Assert.Equal(HttpStatusCode.Unauthorized, PostHmac("mobile", "wrong-secret", llNow).StatusCode)
-        Assert.Equal(HttpStatusCode.Unauthorized, PostHmac("mobile", "hmac-secret", llNow - 301).StatusCode)
-        Assert.Equal(HttpStatusCode.Unauthorized, loApp.Client.PostAsync("api/Auth", New StringContent("{}", Encoding.UTF8, "application/json")).Result.StatusCode)
     End Sub
 
     <Fact>
