@@ -147,9 +147,9 @@ Public Class PackageManagementCLS
         Dim loRtn As New getSystemParameterResultDTO
 
         Try
-            R_ExternalException.R_SP_Init_Exception(loConn)
             loDb = New R_Db()
             loConn = loDb.GetConnection()
+            R_ExternalException.R_SP_Init_Exception(loConn)
 
             lcQuery = String.Format("EXECUTE RSP_PM_GET_SYSTEM_PARAMETER '{0}'", EscapeSqlValue(poPar.CPROPERTY_ID))
             Try
