@@ -91,7 +91,7 @@ Public Class TestApp
 
     Public Function PostJson(pcPath As String, poBody As Object) As JToken
         Dim loResp = Post(pcPath, poBody, PublicToken())
-        Dim lcBody = loResp.Content.ReadAsStringAsync().Result
+        Dim lcBody = If(loResp.Content Is Nothing, "", loResp.Content.ReadAsStringAsync().Result)
         Assert.True(loResp.IsSuccessStatusCode, lcBody)
         Return If(String.IsNullOrEmpty(lcBody), Nothing, JToken.Parse(lcBody))
     End Function
