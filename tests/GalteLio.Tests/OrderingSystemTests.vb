@@ -29,7 +29,9 @@ Public Class OrderingSystemTests
     End Sub
 
     Private Sub StoredPhoto(pcStorageId As String)
-        loApp.Exec("INSERT INTO STORAGE_DATA_TABLE(CSTORAGE_ID, CCOMPANY_ID, CSTORAGE_TYPE, ODATA) VALUES ('" & pcStorageId & "', 'RCD', '0', X'010203')")
+        ' The columns AddFile fills.
+        loApp.Exec("INSERT INTO STORAGE_DATA_TABLE(CSTORAGE_ID, CCOMPANY_ID, CDATA_TYPE, CSTORAGE_PROVIDER_ID, CSTORAGE_TYPE, CFILE_NAME, CFILE_EXTENSION, ODATA, CKEY01, CUPDATE_BY, CCREATE_BY)" &
+                   " VALUES ('" & pcStorageId & "', 'RCD', 'OSM_PRODUCT', '', '0', 'photo', 'JPG', X'010203', 'P1', 'u1', 'u1')")
     End Sub
 
     ''' <summary>The logged procedure calls in order: name and JSON arguments.</summary>
@@ -154,6 +156,7 @@ Public Class OrderingSystemTests
         Assert.Equal(2, loVendors.Count())
         Assert.Equal("17:00", loVendors(1)("OAVAILABLE_VENDOR_SCHEDULE")(0)("CCLOSE_HOUR").ToString())
         Assert.Equal("Ordered", Post("OST00100/getTransactionStatusList")(0)("TRANSACTION_STATUS_NAME").ToString())
+        Assert.Equal(Net.HttpStatusCode.Unauthorized, loApp.Post("api/OST00100/getTransactionStatusList", New Object(), Nothing).StatusCode)
 
         Assert.Equal({"RSP_OS_GET_VENDOR_ORDER_LIST [""RCD"",""P1"",""V1"",""01"",""20240501"",""20240531""]",
                       "RSP_OS_GET_TENANT_ORDER_LIST [""RCD"",""P1"",""T1"",""01""]",
