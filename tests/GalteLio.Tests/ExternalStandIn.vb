@@ -43,10 +43,14 @@ Public Class ExternalStandIn
         SetSetting("CURL_ROOT", BaseUrl & "/partner/")
     End Sub
 
-    Private Shared Sub SetSetting(pcKey As String, pcValue As String)
+    Public Shared Sub SetSetting(pcKey As String, pcValue As String)
         Dim loSettings As NameValueCollection = System.Configuration.ConfigurationManager.AppSettings
         GetType(NameObjectCollectionBase).GetProperty("IsReadOnly", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(loSettings, False)
         loSettings(pcKey) = pcValue
+        ' Mono's AppSettings is a fresh copy on every read: the setting goes into the section it is made from.
+        Dim loSystem = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim loConfig = loSystem.GetType().GetProperty("Configuration", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        If loConfig IsNot Nothing Then CType(loConfig.GetValue(loSystem), System.Configuration.Configuration).AppSettings.Settings(pcKey).Value = pcValue
     End Sub
 
     ''' <summary>Every request the stand-in received, oldest first.</summary>
