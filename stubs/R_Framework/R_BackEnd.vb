@@ -3,7 +3,8 @@
 ' configuration by name, and only the T-SQL shapes the code sends are turned into SQLite.
 ' Stored procedures are stood in by data, not logic: every EXEC is written to R_SP_LOG (procedure name,
 ' arguments as a JSON array, call time) and answers the rows of the table or view named like the
-' procedure (further result sets: proc__2, proc__3 ...); none gives an empty result.
+' procedure (further result sets: proc__2, proc__3 ...); none gives an empty result. A table-valued
+' function (FROM fn(args)) is logged and read the same way.
 ' R_ExternalException reads procedure errors from R_SP_ERROR, so a trigger on R_SP_LOG can make a
 ' procedure "refuse". R_SP_LOG, R_SP_ERROR and R_ERROR_MESSAGE belong to this stand-in and are created
 ' on connect; the product's tables are not made here.
@@ -592,13 +593,7 @@ Namespace R_BackEnd
                 Dim lnSet As Integer = 1
                 Dim llAny As Boolean = False
 
-                Using loCmd As New SqliteCommand("INSERT INTO R_SP_LOG(CPROC_NAME, CARGS, DCALL) VALUES(@p, @a, @d)", _oConn)
-                    loCmd.Parameters.Add(New SqliteParameter("@p", pcProc))
-                    loCmd.Parameters.Add(New SqliteParameter("@a", poArgs.ToString(Newtonsoft.Json.Formatting.None)))
-                    loCmd.Parameters.Add(New SqliteParameter("@d", Date.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)))
-                    loCmd.ExecuteNonQuery()
-                End Using
-
+                _LogCall(pcProc, poArgs)
                 Do
                     lcName = If(lnSet = 1, pcProc, pcProc & "__" & lnSet.ToString(CultureInfo.InvariantCulture))
                     lcName = _FindTableOrView(lcName)
@@ -613,6 +608,15 @@ Namespace R_BackEnd
                     lnSet += 1
                 Loop
                 If Not llAny Then Tables.Add(New DataTable())
+            End Sub
+
+            Private Sub _LogCall(pcProc As String, poArgs As JArray)
+                Using loCmd As New SqliteCommand("INSERT INTO R_SP_LOG(CPROC_NAME, CARGS, DCALL) VALUES(@p, @a, @d)", _oConn)
+                    loCmd.Parameters.Add(New SqliteParameter("@p", pcProc))
+                    loCmd.Parameters.Add(New SqliteParameter("@a", poArgs.ToString(Newtonsoft.Json.Formatting.None)))
+                    loCmd.Parameters.Add(New SqliteParameter("@d", Date.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)))
+                    loCmd.ExecuteNonQuery()
+                End Using
             End Sub
 
             Private Function _FindTableOrView(pcName As String) As String
@@ -695,8 +699,13 @@ Namespace R_BackEnd
                     poPlain.Clear()
                     Return
                 End If
-                loToks = Translate(New List(Of _Tok)(poPlain))
+                loToks = New List(Of _Tok)(poPlain)
                 poPlain.Clear()
+                If Not _DoTableFunctions(loToks) Then
+                    Tables.Add(New DataTable())
+                    Return
+                End If
+                loToks = Translate(loToks)
 
                 Using loCmd As New SqliteCommand()
                     loCmd.Connection = _oConn
@@ -726,6 +735,42 @@ Namespace R_BackEnd
                     End Using
                 End Using
             End Sub
+
+            ''' <summary>
+            ''' FROM fn(args), a table-valued function: logged like a procedure and read from the table or
+            ''' view named like it. False when there is none (the statement then answers an empty set).
+            ''' </summary>
+            Private Function _DoTableFunctions(poToks As List(Of _Tok)) As Boolean
+                Dim lnName As Integer, lnOpen As Integer, lnClose As Integer, lnArg As Integer
+                Dim loArgs As JArray
+                Dim lcTable As String
+
+                For lnI As Integer = 0 To poToks.Count - 1
+                    If Not poToks(lnI).IsWord("FROM") Then Continue For
+                    lnName = _NextSig(poToks, lnI + 1)
+                    If lnName >= poToks.Count OrElse poToks(lnName).Kind <> _TK.Word Then Continue For
+                    lnOpen = _NextSig(poToks, lnName + 1)
+                    If lnOpen >= poToks.Count OrElse Not poToks(lnOpen).IsPunct("(") Then Continue For
+                    If poToks(_NextSig(poToks, lnOpen + 1)).IsWord("NOLOCK") Then Continue For
+                    lnClose = _Closing(poToks, lnOpen)
+                    If lnClose < 0 Then Continue For
+                    loArgs = New JArray()
+                    lnArg = _NextSig(poToks, lnOpen + 1)
+                    While lnArg < lnClose
+                        loArgs.Add(_ReadValue(poToks, lnArg))
+                        lnArg = _NextSig(poToks, lnArg)
+                        If poToks(lnArg).IsPunct(",") Then lnArg = _NextSig(poToks, lnArg + 1)
+                    End While
+                    _LogCall(poToks(lnName).Value, loArgs)
+                    lcTable = _FindTableOrView(poToks(lnName).Value)
+                    If lcTable Is Nothing Then Return False
+                    poToks(lnName) = New _Tok(_TK.Word, """" & lcTable.Replace("""", """""") & """", lcTable)
+                    For lnK As Integer = lnName + 1 To lnClose
+                        poToks(lnK) = New _Tok(_TK.Ws, " ")
+                    Next
+                Next
+                Return True
+            End Function
 
             Private Shared Function _DbValue(poValue As Object) As Object
                 If poValue Is Nothing Then Return DBNull.Value

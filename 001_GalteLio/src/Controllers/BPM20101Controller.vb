@@ -32,7 +32,7 @@ Namespace Controllers
                 loRtn = loCls.AdminLogin(poPar)
 
                 '=========== Token Section =================
-                loTokenPar = CType(HttpContext.Current.Application("tokenpar"), R_WebAPIUtility.R_TokenGeneratorParameter)
+                loTokenPar = CType(HttpContext.Current.Application(R_PublicTokenConstant.APPLICATION_TOKEN_PARAMETER_NAME), R_WebAPIUtility.R_TokenGeneratorParameter)
 
                 ' A token is generated only after AdminLogin returned without throwing. It carries
                 ' the property ID as CoId, the admin ID as UserId and the fixed role "AdminRole".
