@@ -16,6 +16,11 @@ Public Module ProcStandIn
         Assert.Equal(JArray.FromObject(paArgs).ToString(Formatting.None), loRows(0)(0).ToString())
     End Sub
 
+    ''' <summary>Posts to an action that answers nothing (a Sub): 204, no content.</summary>
+    Public Sub PostVoid(poApp As TestApp, pcPath As String, poBody As Object)
+        Assert.Equal(Net.HttpStatusCode.NoContent, poApp.Post(pcPath, poBody, poApp.PublicToken()).StatusCode)
+    End Sub
+
     ''' <summary>Every call of the procedure raises this error through R_SP_ERROR.</summary>
     Public Sub Refuses(poApp As TestApp, pcProc As String, pcErrNo As String, pcErrDesc As String)
         ' R_Db makes its log and error tables on connect.
