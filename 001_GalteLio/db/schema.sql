@@ -10,3 +10,11 @@ CREATE TABLE IF NOT EXISTS PUBLIC_API_CLIENT (
     LACTIVE          BIT          NOT NULL DEFAULT 1,
     PRIMARY KEY (CCLIENT_ID, CCUSTOMER_ID)
 );
+
+-- Properties: CommonCLS.getClientSecret reads the partner API's client id and secret key of a
+-- property (only the columns the code reads).
+CREATE TABLE IF NOT EXISTS BPM_PROPERTY (
+    CPROPERTY_ID     VARCHAR(20)  NOT NULL PRIMARY KEY,
+    CCORE_CLIENT_ID  VARCHAR(100),
+    CCORE_SECRET_KEY VARCHAR(255)
+);

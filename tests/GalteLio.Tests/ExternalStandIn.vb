@@ -44,9 +44,10 @@ Public Class ExternalStandIn
     End Sub
 
     Private Shared Sub SetSetting(pcKey As String, pcValue As String)
-        Dim loSettings As NameValueCollection = System.Configuration.ConfigurationManager.AppSettings
-        GetType(NameObjectCollectionBase).GetProperty("IsReadOnly", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(loSettings, False)
-        loSettings(pcKey) = pcValue
+        ' Mono makes a fresh AppSettings collection on every read: the value goes into the cached section.
+        Dim loSystem = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim loConfig = CType(loSystem.GetType().GetProperty("Configuration", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(loSystem), System.Configuration.Configuration)
+        CType(loConfig.GetSection("appSettings"), System.Configuration.AppSettingsSection).Settings(pcKey).Value = pcValue
     End Sub
 
     ''' <summary>Every request the stand-in received, oldest first.</summary>
