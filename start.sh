@@ -28,17 +28,16 @@ fi
 dotnet build "$APP/GalteLio.vbproj" -nologo -v q
 dotnet build "$ROOT/stubs/ExternalServices/ExternalServices.vbproj" -nologo -v q
 
-# The SQL Server stand-in's database, made from each part's schema when it is missing.
+# The SQL Server stand-in's database: made from each part's schema when it is missing, and
+# given any table a newer schema adds (the schemas only create what does not exist).
 mkdir -p "$APP/App_Data" "$RUN/external"
-if [ ! -f "$APP/App_Data/galtelio.db" ]; then
-  python3 - "$APP/App_Data/galtelio.db" "$ROOT"/*/db/schema.sql <<'PY'
+python3 - "$APP/App_Data/galtelio.db" "$ROOT"/*/db/schema.sql <<'PY'
 import sqlite3, sys
 db = sqlite3.connect(sys.argv[1])
 for schema in sys.argv[2:]:
     db.executescript(open(schema).read())
 db.commit()
 PY
-fi
 
 stop
 mono "$ROOT/stubs/ExternalServices/bin/Debug/net48/ExternalServices.exe" 18080 "$RUN/external" > "$RUN/external.log" 2>&1 &

@@ -1,4 +1,4 @@
--- Tables that the web app's own code reads directly (values always go in as parameters).
+-- Tables that the web app's own code reads directly.
 
 -- Public API clients: TokenManagementBack checks their credentials and gives the customer and
 -- application that a client id belongs to.
@@ -47,4 +47,12 @@ CREATE TABLE IF NOT EXISTS OST_ORDERING_HD (
     CREFERENCE_NO  VARCHAR(30) NOT NULL,
     CSTORAGE_ID    VARCHAR(50),
     PRIMARY KEY (CCOMPANY_ID, CPROPERTY_ID, CVENDOR_ID, CTENANT_ID, CREFERENCE_NO)
+);
+
+-- Properties: CommonCLS.getClientSecret reads the partner API's client id and secret key of a
+-- property (only the columns the code reads).
+CREATE TABLE IF NOT EXISTS BPM_PROPERTY (
+    CPROPERTY_ID     VARCHAR(20)  NOT NULL PRIMARY KEY,
+    CCORE_CLIENT_ID  VARCHAR(100),
+    CCORE_SECRET_KEY VARCHAR(255)
 );
