@@ -177,10 +177,10 @@ Public Class v2_PackageManagementCLS
 
         Try
 
-            R_ExternalException.R_SP_Init_Exception(loConn)
 
             loDb = New R_Db()
             loConn = loDb.GetConnection("")
+            R_ExternalException.R_SP_Init_Exception(loConn)
 
             lcQuery = String.Format("EXECUTE RSP_PM_GET_SYSTEM_PARAMETER '{0}'", EscapeSql(poPar.CPROPERTY_ID))
 

@@ -122,7 +122,7 @@ Namespace Controllers
             Dim loCls As New v2_PackageManagementCLS
             Try
                 Logger.Log.Debug("Package Controller inasert in start " + poPar.CBUILDING_ID + "," + poPar.CBUILDING_NAME + "," + poPar.CCREATE_BY + "," + poPar.CNOTE + "," + poPar.CPACKAGE_CATEGORY + "," + poPar.CPOSITION_NAME + _
-                                 "," + poPar.CPROPERTY_ID + "," + poPar.CRECEIVER_NAME + "," + poPar.CUNIT_ID + "," + IIf(poPar.OPHOTO Is Nothing, "ada image", "ga ada image"))
+                                 "," + poPar.CPROPERTY_ID + "," + poPar.CRECEIVER_NAME + "," + poPar.CUNIT_ID + "," + IIf(poPar.OPHOTO IsNot Nothing, "ada image", "ga ada image"))
                 If TokenValidate() Then
                     loCls.insertPackageIn(poPar)
                 End If
