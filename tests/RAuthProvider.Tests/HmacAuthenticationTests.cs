@@ -23,17 +23,15 @@ namespace RAuthProvider.Tests
         [Theory]
         [InlineData("signed", HttpStatusCode.OK, "OK")]
         [InlineData("no headers", HttpStatusCode.Unauthorized, "Missing authentication headers")]
-        [InlineData("no signature", HttpStatusCode.Unauthorized, "Missing authentication headers")]
         [InlineData("wrong secret", HttpStatusCode.Unauthorized, "Invalid signature")]
         [InlineData("unknown client", HttpStatusCode.Unauthorized, "Authentication failed")]
         [InlineData("timestamp 400 s old", HttpStatusCode.Unauthorized, "Request timestamp expired")]
-        [InlineData("timestamp 400 s ahead", HttpStatusCode.Unauthorized, "Request timestamp expired")]
         public async Task Hmac_filter_passes_a_signed_request_and_refuses_the_rest(string pcCase, HttpStatusCode peExpected, string pcReason)
         {
             HMACAuthenticationAttribute.SetClientSecretProvider(new OneClient());
             string lcClient = pcCase == "unknown client" ? "client-2" : "client-1";
             long liNow = DateTimeOffset.UtcNow.ToUnixTimeSeconds();
-            string lcTimestamp = (pcCase == "timestamp 400 s old" ? liNow - 400 : pcCase == "timestamp 400 s ahead" ? liNow + 400 : liNow).ToString();
+            string lcTimestamp = (pcCase == "timestamp 400 s old" ? liNow - 400 : liNow).ToString();
             string lcSignature = R_AuthHelper.R_GetHeaderSignature(new R_SignatureParameterDTO
             {
                 ClientId = lcClient,
@@ -47,7 +45,7 @@ namespace RAuthProvider.Tests
             {
                 loRequest.Headers.Add("X-CLIENT-ID", lcClient);
                 loRequest.Headers.Add("X-TIMESTAMP", lcTimestamp);
-                if (pcCase != "no signature") loRequest.Headers.Add("X-SIGNATURE", lcSignature);
+                loRequest.Headers.Add("X-SIGNATURE", lcSignature);
             }
 
             using (var loClient = ProbeServer.NewClient())

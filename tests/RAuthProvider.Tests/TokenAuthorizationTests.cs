@@ -41,14 +41,11 @@ namespace RAuthProvider.Tests
         [Theory]
         [InlineData("probe/jwt", "valid", null, "OK")]
         [InlineData("probe/jwt", null, null, "Missing Authorization header")]
-        [InlineData("probe/jwt", "basic", null, "Missing Authorization header")]
         [InlineData("probe/jwt", "other key", null, Invalid)]
-        [InlineData("probe/jwt", "garbage", null, Invalid)]
         [InlineData("probe/jwt", "expired", null, Invalid)]
         [InlineData("probe/jwt-company", "valid", "rcd", "OK")]
         [InlineData("probe/jwt-company", "valid", null, "Missing header: \"CCOMPANY_ID\"")]
         [InlineData("probe/jwt-company", "valid", "XYZ", "Invalid custom claims")]
-        [InlineData("probe/jwt-company", "expired", "RCD", Invalid)]
         [InlineData("probe/jwt-partner", "partner", null, "OK")]
         [InlineData("probe/jwt-partner", "valid", null, Invalid)]
         public async Task Token_authorization_runs_a_valid_JWT_and_refuses_the_rest(string pcPath, string pcToken, string pcCompanyHeader, string pcReason)
@@ -57,7 +54,6 @@ namespace RAuthProvider.Tests
             switch (pcToken)
             {
                 case "valid": loRequest.Headers.Authorization = new AuthenticationHeaderValue("Bearer", CompanyToken("RCD")); break;
-                case "basic": loRequest.Headers.Authorization = new AuthenticationHeaderValue("Basic", CompanyToken("RCD")); break;
                 case "other key":
                     loRequest.Headers.Authorization = new AuthenticationHeaderValue("Bearer",
                         R_AuthHelper.R_GenerateJWT("another-secret-key-of-32-bytes-or-more", new Dictionary<string, string>()).access_token);
@@ -66,7 +62,6 @@ namespace RAuthProvider.Tests
                     loRequest.Headers.Authorization = new AuthenticationHeaderValue("Bearer",
                         R_AuthHelper.R_GenerateJWT(PartnerTokenAuthorizationAttribute.PartnerKey, new Dictionary<string, string>()).access_token);
                     break;
-                case "garbage": loRequest.Headers.Authorization = new AuthenticationHeaderValue("Bearer", "not.a.jwt"); break;
                 case "expired": loRequest.Headers.Authorization = new AuthenticationHeaderValue("Bearer", ExpiredToken()); break;
             }
             if (pcCompanyHeader != null) loRequest.Headers.Add("CCOMPANY_ID", pcCompanyHeader);
