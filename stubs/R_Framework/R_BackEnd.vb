@@ -787,7 +787,6 @@ Namespace R_BackEnd
                 loOut = _RemoveNoLock(poToks)
                 _RewriteWords(loOut)
                 loOut = _RewriteConvert(loOut)
-                loOut = _RewriteTop(loOut)
                 loOut = _RewriteSelectAliases(loOut)
                 Return loOut
             End Function
@@ -827,7 +826,7 @@ Namespace R_BackEnd
                 Return loOut
             End Function
 
-            ''' <summary>getdate(), ISNULL(, N'..', INSERT T(, DELETE T.</summary>
+            ''' <summary>getdate(), N'..', INSERT T(, DELETE T.</summary>
             Private Shared Sub _RewriteWords(poToks As List(Of _Tok))
                 Dim lnI As Integer
                 Dim lnA As Integer, lnB As Integer
@@ -849,9 +848,6 @@ Namespace R_BackEnd
                                 Next
                             End If
                         End If
-                    ElseIf loTok.IsWord("ISNULL") Then
-                        lnA = _SigIndex(poToks, lnI + 1)
-                        If lnA < poToks.Count AndAlso poToks(lnA).IsPunct("(") Then loTok.Text = "IFNULL"
                     ElseIf loTok.IsWord("INSERT") Then
                         lnA = _SigIndex(poToks, lnI + 1)
                         If lnA < poToks.Count AndAlso poToks(lnA).Kind = _TK.Word AndAlso Not poToks(lnA).IsWord("INTO") AndAlso
@@ -900,14 +896,12 @@ Namespace R_BackEnd
                 Return String.Concat(poToks.Select(Function(t) t.Text)).Trim()
             End Function
 
-            ''' <summary>convert(type, x, 112) -> strftime('%Y%m%d', x); other styles and no style -> CAST.</summary>
+            ''' <summary>convert(type, x, 112) -> strftime('%Y%m%d', x) (R_SendAPI's outbox query).</summary>
             Private Shared Function _RewriteConvert(poToks As List(Of _Tok)) As List(Of _Tok)
                 Dim loOut As New List(Of _Tok)
                 Dim lnI As Integer = 0
                 Dim lnOpen As Integer, lnClose As Integer
                 Dim loParts As List(Of List(Of _Tok))
-                Dim lcType As String, lcExpr As String, lcStyle As String
-                Dim lcFormat As String
 
                 While lnI < poToks.Count
                     If poToks(lnI).IsWord("CONVERT") Then
@@ -916,23 +910,8 @@ Namespace R_BackEnd
                             lnClose = _Closing(poToks, lnOpen)
                             If lnClose > 0 Then
                                 loParts = _SplitArgs(poToks, lnOpen + 1, lnClose)
-                                If loParts.Count >= 2 Then
-                                    lcType = _Text(loParts(0)).ToUpperInvariant()
-                                    lcExpr = _Text(_RewriteConvert(loParts(1)))
-                                    lcStyle = If(loParts.Count > 2, _Text(loParts(2)), "")
-                                    Select Case lcStyle
-                                        Case "112" : lcFormat = "%Y%m%d"
-                                        Case "23", "126" : lcFormat = "%Y-%m-%d"
-                                        Case "120", "121", "20", "21" : lcFormat = "%Y-%m-%d %H:%M:%S"
-                                        Case "103" : lcFormat = "%d/%m/%Y"
-                                        Case "108", "8" : lcFormat = "%H:%M:%S"
-                                        Case Else : lcFormat = Nothing
-                                    End Select
-                                    If lcFormat IsNot Nothing Then
-                                        loOut.Add(New _Tok(_TK.Raw, String.Format("strftime('{0}', {1})", lcFormat, lcExpr)))
-                                    Else
-                                        loOut.Add(New _Tok(_TK.Raw, String.Format("CAST({0} AS {1})", lcExpr, _SqliteType(lcType))))
-                                    End If
+                                If loParts.Count = 3 AndAlso _Text(loParts(2)) = "112" Then
+                                    loOut.Add(New _Tok(_TK.Raw, String.Format("strftime('%Y%m%d', {0})", _Text(loParts(1)))))
                                     lnI = lnClose + 1
                                     Continue While
                                 End If
@@ -943,57 +922,6 @@ Namespace R_BackEnd
                     lnI += 1
                 End While
                 Return loOut
-            End Function
-
-            Private Shared Function _SqliteType(pcSqlServerType As String) As String
-                Dim lcBase As String = pcSqlServerType.Split("("c)(0).Trim().Trim("["c, "]"c)
-                Select Case lcBase
-                    Case "INT", "BIGINT", "SMALLINT", "TINYINT", "BIT" : Return "INTEGER"
-                    Case "DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY" : Return "NUMERIC"
-                    Case "FLOAT", "REAL" : Return "REAL"
-                    Case "VARBINARY", "BINARY", "IMAGE" : Return "BLOB"
-                    Case Else : Return "TEXT"
-                End Select
-            End Function
-
-            ''' <summary>SELECT [DISTINCT] TOP n / TOP (n) -> ... LIMIT n at the end of the statement.</summary>
-            Private Shared Function _RewriteTop(poToks As List(Of _Tok)) As List(Of _Tok)
-                Dim lnSel As Integer, lnTop As Integer, lnNum As Integer, lnEnd As Integer
-                Dim lcLimit As String
-
-                For lnSel = 0 To poToks.Count - 1
-                    If Not poToks(lnSel).IsWord("SELECT") Then Continue For
-                    lnTop = _SigIndex(poToks, lnSel + 1)
-                    If lnTop < poToks.Count AndAlso (poToks(lnTop).IsWord("DISTINCT") OrElse poToks(lnTop).IsWord("ALL")) Then lnTop = _SigIndex(poToks, lnTop + 1)
-                    If lnTop >= poToks.Count OrElse Not poToks(lnTop).IsWord("TOP") Then Continue For
-                    lnNum = _SigIndex(poToks, lnTop + 1)
-                    If lnNum < poToks.Count AndAlso poToks(lnNum).IsPunct("(") Then
-                        lnEnd = _Closing(poToks, lnNum)
-                        If lnEnd < 0 Then Continue For
-                        lcLimit = _Text(poToks.GetRange(lnNum + 1, lnEnd - lnNum - 1))
-                    ElseIf lnNum < poToks.Count AndAlso (poToks(lnNum).Kind = _TK.Num OrElse poToks(lnNum).Kind = _TK.Holder OrElse poToks(lnNum).Kind = _TK.Param) Then
-                        lnEnd = lnNum
-                        lcLimit = poToks(lnNum).Text
-                        If poToks(lnNum).Kind <> _TK.Num Then
-                            ' Keep the placeholder/parameter token itself so it is still bound.
-                            Dim loLimitTok As _Tok = poToks(lnNum)
-                            For lnK As Integer = lnTop To lnEnd
-                                poToks(lnK) = New _Tok(_TK.Ws, " ")
-                            Next
-                            poToks.Add(New _Tok(_TK.Raw, " LIMIT "))
-                            poToks.Add(loLimitTok)
-                            Return poToks
-                        End If
-                    Else
-                        Continue For
-                    End If
-                    For lnK As Integer = lnTop To lnEnd
-                        poToks(lnK) = New _Tok(_TK.Ws, " ")
-                    Next
-                    poToks.Add(New _Tok(_TK.Raw, " LIMIT " & lcLimit))
-                    Return poToks
-                Next
-                Return poToks
             End Function
 
             Private Shared ReadOnly _oListEnd As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {

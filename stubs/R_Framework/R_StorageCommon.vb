@@ -97,21 +97,10 @@ Namespace R_StorageCommon
 
     ''' <summary>One row of GetStoragesByBusinessKey.</summary>
     Public Class R_StorageResult
+        Inherits R_BusinessKeyParameter
         Public Property StorageId As String
         Public Property FileName As String
         Public Property FileExtension As String
-        Public Property CCOMPANY_ID As String
-        Public Property CDATA_TYPE As String
-        Public Property CKEY01 As String
-        Public Property CKEY02 As String
-        Public Property CKEY03 As String
-        Public Property CKEY04 As String
-        Public Property CKEY05 As String
-        Public Property CKEY06 As String
-        Public Property CKEY07 As String
-        Public Property CKEY08 As String
-        Public Property CKEY09 As String
-        Public Property CKEY10 As String
     End Class
 
 End Namespace

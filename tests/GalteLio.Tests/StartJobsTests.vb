@@ -58,7 +58,7 @@ Public Class StartJobsTests
     <Fact>
     Public Sub Authorization_passes_a_valid_public_token()
         Dim loResp = CallProtected(loApp.PublicToken(), True, True)
-        Assert.NotEqual(HttpStatusCode.Unauthorized, loResp.StatusCode)
+        Assert.Equal(HttpStatusCode.OK, loResp.StatusCode)
     End Sub
 
     <Theory>

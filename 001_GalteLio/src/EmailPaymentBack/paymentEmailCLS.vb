@@ -3,6 +3,7 @@ Imports System.Globalization
 Imports System.Net
 Imports R_BackEnd
 Imports R_Common
+Imports GalteLio
 
 Namespace Global.EmailPaymentBack
     ''' <summary>
@@ -122,25 +123,15 @@ Namespace Global.EmailPaymentBack
             Dim loEx As New R_Exception
             Dim lcQuery As String
             Dim loDb As New R_Db()
-            Dim loConn As System.Data.Common.DbConnection
-            loConn = loDb.GetConnection("")
             Try
                 Logger.Log.Info("getBookingInfoJokul")
                 lcQuery = "EXEC RSP_BF_GET_BOOKING_INFO_JOKUL {0}"
                 Logger.Log.Debug("Execute Query : " & lcQuery & " (" & poParam.CREQUEST_ID & ")")
 
-                loResult = loDb.SqlExecObjectQuery(Of DetailResultDTO)(lcQuery, loConn, False, If(poParam.CREQUEST_ID, "")).FirstOrDefault
+                loResult = loDb.SqlExecObjectQuery(Of DetailResultDTO)(lcQuery, loDb.GetConnection(""), True, If(poParam.CREQUEST_ID, "")).FirstOrDefault
             Catch ex As Exception
                 loEx.Add(ex)
                 Logger.Log.Error(ex.Message)
-            Finally
-                If Not loConn Is Nothing Then
-                    If loConn.State <> ConnectionState.Closed Then
-                        loConn.Close()
-                    End If
-                    loConn.Dispose()
-                    loConn = Nothing
-                End If
             End Try
             loEx.ThrowExceptionIfErrors()
 
@@ -158,8 +149,6 @@ Namespace Global.EmailPaymentBack
             Dim lcEmailId As String = Guid.NewGuid().ToString("N").ToUpper()
             Dim loDb As New R_Db()
             Dim loCmd As System.Data.Common.DbCommand
-            Dim loConn As System.Data.Common.DbConnection
-            loConn = loDb.GetConnection("")
             Try
                 loCmd = loDb.GetCommand()
                 loCmd.CommandText = "INSERT INTO GST_EMAIL_OUTBOX (CEMAIL_ID, CEMAIL_FROM, CEMAIL_TO, CEMAIL_SUBJECT, CEMAIL_BODY, " &
@@ -172,18 +161,10 @@ Namespace Global.EmailPaymentBack
                 AddParameter(loDb, loCmd, "@CEMAIL_BODY", pcBody)
                 Logger.Log.Debug("Queue email " & lcEmailId & " to " & pcTo & ": " & pcSubject)
 
-                loDb.SqlExecNonQuery(loConn, loCmd, False)
+                loDb.SqlExecNonQuery(loDb.GetConnection(""), loCmd, True)
             Catch ex As Exception
                 loEx.Add(ex)
                 Logger.Log.Error(ex.Message)
-            Finally
-                If Not loConn Is Nothing Then
-                    If loConn.State <> ConnectionState.Closed Then
-                        loConn.Close()
-                    End If
-                    loConn.Dispose()
-                    loConn = Nothing
-                End If
             End Try
             loEx.ThrowExceptionIfErrors()
 
