@@ -546,7 +546,7 @@ Public Class CommonCLS
             ' Kept in its own Try so that R_SP_Get_Exception below still runs after a failed
             ' execute.
             Try
-                lcDb.SqlExecNonQuery(lcQuery)
+                lcDb.SqlExecNonQuery(lcQuery, lcCon, False)
             Catch ex As Exception
                 lcEx.Add(ex)
             End Try

@@ -18,7 +18,7 @@ Imports EmailPaymentBack
 Public Class JokulController
     Inherits Controller
     ' POST api/<controller>
-    <System.Web.Http.HttpPost>
+    <System.Web.Mvc.HttpPost>
     Function notify(<FromBody()> poParam As JokulBack.NotifyBodyDTO) As Object
         Dim loJokul As New JokulCLS
         Dim loEx As New R_Exception

@@ -602,6 +602,7 @@ Public Class OrderingSystemCLS
                 End Try
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
+                If loEx.Haserror Then Exit Try
 
                 If Not poPar.OPHOTO Is Nothing Then
                     Dim lcCompanyIDStorage As String = ""
@@ -699,6 +700,7 @@ Public Class OrderingSystemCLS
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
 
 
+                If loEx.Haserror Then Exit Try
                 lotransactionscope.Complete()
             End Using
 
@@ -1408,6 +1410,7 @@ Public Class OrderingSystemCLS
 
                             Catch ex As Exception
                                 loEx.Add(ex)
+                                lbCheck = False
                             End Try
 
                             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1456,6 +1459,8 @@ Public Class OrderingSystemCLS
                 Catch ex As Exception
                     loEx.Add(ex)
                 End Try
+                loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
+                If loEx.Haserror Then Exit Try
 
                 If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
                     Logger.Log.Debug(lcQuery)
@@ -1507,12 +1512,15 @@ Public Class OrderingSystemCLS
                             Catch ex As Exception
                                 loEx.Add(ex)
                             End Try
+                            loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
+                            If loEx.Haserror Then Exit Try
                         Next
                     End If
                 End If
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
 
+                If loEx.Haserror Then Exit Try
                 lotransactionscope.Complete()
             End Using
         Catch ex As Exception
@@ -1573,6 +1581,8 @@ Public Class OrderingSystemCLS
                 Catch ex As Exception
                     loEx.Add(ex)
                 End Try
+                loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
+                If loEx.Haserror Then Exit Try
 
                 If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
                     Logger.Log.Debug(lcQuery)
@@ -1602,6 +1612,7 @@ Public Class OrderingSystemCLS
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
 
 
+                If loEx.Haserror Then Exit Try
                 lotransactionscope.Complete()
             End Using
         Catch ex As Exception
@@ -1765,6 +1776,8 @@ Public Class OrderingSystemCLS
                 Catch ex As Exception
                     loEx.Add(ex)
                 End Try
+                loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
+                If loEx.Haserror Then Exit Try
 
 
                 If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1794,6 +1807,7 @@ Public Class OrderingSystemCLS
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
 
+                If loEx.Haserror Then Exit Try
                 lotransactionscope.Complete()
             End Using
         Catch ex As Exception

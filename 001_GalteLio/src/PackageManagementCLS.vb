@@ -377,6 +377,7 @@ Public Class PackageManagementCLS
                 End Try
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
+                If loEx.Haserror Then Exit Try
                 If poPar.OPHOTO IsNot Nothing Then
                     Dim lcCompanyId As String = ""
                     ' This reads the same AppSettings key as VAR_CCOMPANY_ID, so it holds the same
@@ -470,6 +471,7 @@ Public Class PackageManagementCLS
                     loEx.Add(ex)
                 End Try
 
+                If loEx.Haserror Then Exit Try
                 loSc.Complete()
             End Using
         Catch ex As Exception
@@ -708,6 +710,8 @@ Public Class PackageManagementCLS
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
+
+            loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
 
         Catch ex As Exception
             loEx.Add(ex)
@@ -1690,7 +1694,7 @@ Public Class PackageManagementCLS
                             .CCOMPANY_ID = VAR_CCOMPANY_ID
                             .CDATA_TYPE = "PMT_PACKAGE_OUT_DT"
                             .CKEY01 = loRtnRefNo.CREFERENCE_NO
-                            .CKEY02 = poPar.CPOSITION_NAME
+                            .CKEY02 = loRtnRefNo.CPOSITION_NAME
                             .CKEY03 = ""
                             .CKEY04 = ""
                             .CKEY05 = ""

@@ -108,7 +108,7 @@ Public Class WSV00100CLS
                              + vbCrLf
                     Next
                 End If
-                lcQuery += String.Format("EXECUTE RSP_BF_MAINTAIN_BOOKING_FACILITY
+                lcQuery += String.Format(Globalization.CultureInfo.InvariantCulture, "EXECUTE RSP_BF_MAINTAIN_BOOKING_FACILITY
                       '{0}','120010','{1}','{2}','{3}','{4}'
                      ,'{5}','{6}' ,'{7}' ,'{8}','{9}','{10}'
                      ,'{11}','{12}','{13}','{14}','{15}',{16}
@@ -403,6 +403,7 @@ Public Class WSV00100CLS
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
 
+                If loEx.Haserror Then Exit Try
                 loCSrpcope.Complete()
             End Using
         Catch ex As Exception

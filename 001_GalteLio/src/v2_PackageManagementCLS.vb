@@ -475,6 +475,7 @@ Public Class v2_PackageManagementCLS
                 End Try
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
+                If loEx.Haserror Then Exit Try
                 ' R_SP_Get_Exception is called a second time only to log its result. The error
                 ' itself was already added to loEx by the previous call.
                 If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -601,8 +602,9 @@ Public Class v2_PackageManagementCLS
                     loEx.Add(ex)
                 End Try
 
-                ' Reached whenever nothing escaped the inner Try blocks. Collected errors are
-                ' thrown only after the Using and Finally have finished.
+                ' Reached only when no error was collected. Collected errors are thrown only
+                ' after the Using and Finally have finished.
+                If loEx.Haserror Then Exit Try
                 loRet.Complete()
             End Using
         Catch ex As Exception
@@ -926,6 +928,8 @@ Public Class v2_PackageManagementCLS
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
+
+            loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
 
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
                 Logger.Log.Debug(lcQuery)
@@ -2159,7 +2163,7 @@ Public Class v2_PackageManagementCLS
                                 .CCOMPANY_ID = VAR_CCOMPANY_ID
                                 .CDATA_TYPE = "PMT_PACKAGE_OUT_DT"
                                 .CKEY01 = loRtn.CREFERENCE_NO
-                                .CKEY02 = poPar.CPOSITION_NAME
+                                .CKEY02 = loRtn.CPOSITION_NAME
                                 .CKEY03 = ""
                                 .CKEY04 = ""
                                 .CKEY05 = ""
@@ -2724,7 +2728,7 @@ Public Class v2_PackageManagementCLS
                                 .CCOMPANY_ID = VAR_CCOMPANY_ID
                                 ' The data type and key pair match the table and WHERE clause of
                                 ' the update below.
-                                .CDATA_TYPE = "PMT_PACKAGE_IN_DT"
+                                .CDATA_TYPE = "PMT_PACKAGE_OUT_DT"
                                 .CKEY01 = loRtn.CREFERENCE_NO
                                 .CKEY02 = loRtn.CPOSITION_NAME
                                 .CKEY03 = ""
@@ -2754,10 +2758,10 @@ Public Class v2_PackageManagementCLS
                     lcStorageID = ""
                 End If
 
-                'update cstorage id in pmt package in
+                'update cstorage id in pmt package out
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 ' Without a photo, CSTORAGE_ID is written as ''.
-                lcQuery = String.Format("UPDATE PMT_PACKAGE_IN_DT SET CSTORAGE_ID = '{0}' WHERE CREFERENCE_NO = '{1}' AND CPOSITION_NAME = '{2}'",
+                lcQuery = String.Format("UPDATE PMT_PACKAGE_OUT_DT SET CSTORAGE_ID = '{0}' WHERE CREFERENCE_NO = '{1}' AND CPOSITION_NAME = '{2}'",
                                         EscapeSql(lcStorageID), EscapeSql(loRtn.CREFERENCE_NO), EscapeSql(loRtn.CPOSITION_NAME))
                 Try
                     loDb.SqlExecNonQuery(lcQuery, loConn, False)

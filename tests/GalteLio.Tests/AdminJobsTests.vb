@@ -15,10 +15,10 @@ Public Class AdminJobsTests
         Assert.Equal("The Admin", loRtn("CADMIN_NAME").ToString())
         Assert.True(CBool(loRtn("LACTIVE")))
         Assert.Equal("http://127.0.0.1:8090/api/Storage/", loRtn("CDOWNLOAD_URL").ToString())
-        Dim loPar As R_WebAPIUtility.R_TokenGeneratorParameter = HttpContext.Current.Application("R_PUBLIC_TOKEN_PARAMETER")
+        ' Signed with Application_Start's parameters, though PostJson had a public token issued first.
         Dim loCheck = R_WebAPIUtility.R_ValidateToken(New R_WebAPIUtility.R_TokenValidatorParameter With {
-            .CoId = "P01", .UserId = "Admin", .SecretCode = loPar.SecretCode, .TokenIssuer = loPar.TokenIssuer,
-            .TokenAudience = loPar.TokenAudience, .TokenString = loRtn("CTOKEN").ToString()})
+            .CoId = "P01", .UserId = "Admin", .SecretCode = "YOUR_TOKEN_SECRET_CODE", .TokenIssuer = "issuer.example",
+            .TokenAudience = "mobile", .TokenString = loRtn("CTOKEN").ToString()})
         Assert.Equal("AdminRole", loCheck.UserRole)
         AssertLogged(loApp, "RSP_BP_ADMIN_LOGIN", "P01", "Admin", R_Common.R_Utility.HashPassword("secret", "admin"))
     End Sub

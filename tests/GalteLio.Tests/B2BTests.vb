@@ -19,8 +19,8 @@ Public Class B2BTests
         Return loExt.Requests().Where(Function(r) r("path").ToString() <> "/_health").ToList()
     End Function
 
-    Private Function Send(pcRoute As String, pcBody As String) As HttpResponseMessage
-        Return loApp.Client.PostAsync(pcRoute, New StringContent(pcBody, Encoding.UTF8, "application/json")).Result
+    Private Function Send(pcRoute As String, pcBody As String, Optional pcToken As String = Nothing) As HttpResponseMessage
+        Return loApp.Post(pcRoute, JToken.Parse(pcBody), pcToken)
     End Function
 
     <Fact>
@@ -57,7 +57,7 @@ Public Class B2BTests
     Public Sub B2B_route_answers_the_partner_answer_on_its_DTO(pcRoute As String, pcPartner As String, pcRequest As String, pcAnswer As String, pcPath As String, pcValue As String)
         loExt.WriteData("api/partner_P1_" & pcPartner & ".json", JObject.Parse(pcAnswer.Remove(pcAnswer.Length - 1) & ",'extra':1}").ToString())
         Dim loRequest = JObject.Parse(pcRequest)
-        Dim loResp = Send("api/bcs-oa2b2b-v1/" & pcRoute, loRequest.ToString())
+        Dim loResp = Send("api/bcs-oa2b2b-v1/" & pcRoute, loRequest.ToString(), If(pcRoute = "B2BapproveDocument" OrElse pcRoute = "B2BrejectDocument", loApp.PublicToken(), Nothing))
         Dim lcBody = loResp.Content.ReadAsStringAsync().Result
         Assert.True(loResp.IsSuccessStatusCode, lcBody)
         Dim loBody = JObject.Parse(lcBody)

@@ -90,7 +90,14 @@ Public Class FacilityBookingTests
     <Fact>
     Public Sub A_booking_without_payment_calls_no_gateway()
         loExt = New ExternalStandIn()
-        Assert.Null(Booking("BFM20101", False)("CURL_JOKUL").ToObject(Of String)())
+        ' On a server whose culture writes a decimal comma the fees still reach the procedure as numbers.
+        Dim loCulture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("id-ID")
+        Try
+            Assert.Null(Booking("BFM20101", False)("CURL_JOKUL").ToObject(Of String)())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = loCulture
+        End Try
         Assert.Empty(loApp.Exec("SELECT * FROM R_SP_LOG WHERE CPROC_NAME LIKE '%JOKUL%'").Rows)
         Assert.Empty(loExt.Requests().Where(Function(r) r("path").ToString() <> "/_health"))
     End Sub

@@ -137,7 +137,7 @@ Public Class JokulJobsTests
 
     <Fact>
     Public Sub PaymentMails_queue_and_send_the_success_and_link_mails()
-        Dim loResp = loApp.Post("api/JokulCheckout/tesSendMail", New With {.CREF_CO_ID = "P1", .CREF_NO = "REQ-1", .IAMOUNT = 150000}, Nothing)
+        Dim loResp = loApp.Post("api/JokulCheckout/tesSendMail", New With {.CREF_CO_ID = "P1", .CREF_NO = "REQ-1", .IAMOUNT = 150000}, loApp.PublicToken())
         Assert.True(loResp.IsSuccessStatusCode, loResp.Content.ReadAsStringAsync().Result)
         loApp.PostJson("api/JokulCheckout", New With {.CURL_JOKUL = "http://pay/x?a=1", .CLANGUAGE_ID = "id", .CONLINE_BOOKING_CODE = "BK-9",
             .CMEMBER_ID = "bob@example.com;carl@example.com", .CAMOUNT = "250000", .CGUID = "REQ-9"})

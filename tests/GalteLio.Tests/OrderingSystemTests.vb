@@ -241,6 +241,31 @@ Public Class OrderingSystemTests
                       "RSP_OS_COMMIT_PRODUCT_QUANTITY_ON_ORDER [" & lcShort & "]"}, Calls())
     End Sub
 
+    ''' <summary>A step that fails stops its job: no later procedure runs and no photo is stored.</summary>
+    <Theory>
+    <InlineData("throws", "RSP_OS_VALIDATE_PRODUCT_AVAILABILITY", "OST00100/insertOrder", 1)>
+    <InlineData("refuses", "RSP_OS_INSERT_ORDER", "OST00100/insertOrder", 3)>
+    <InlineData("throws", "RSP_OS_INSERT_ORDER_DETAIL", "OST00100/insertOrder", 4)>
+    <InlineData("refuses", "RSP_OS_CANCEL_ORDER", "OST00100/cancelOrder", 1)>
+    <InlineData("refuses", "RSP_OS_DELIVER_ORDER", "OST00100/deliverOrder", 1)>
+    <InlineData("answers no row", "RSP_OS_INSERT_PRODUCT", "OSI00100/insertProduct", 1)>
+    Public Sub A_failing_step_stops_its_job(pcHow As String, pcProc As String, pcRoute As String, piCalls As Integer)
+        If pcProc <> "RSP_OS_VALIDATE_PRODUCT_AVAILABILITY" Then Answer("RSP_OS_VALIDATE_PRODUCT_AVAILABILITY", "SELECT 1")
+        If pcProc <> "RSP_OS_INSERT_ORDER" Then Answer("RSP_OS_INSERT_ORDER", "SELECT 'ORD-7'")
+        ' SQLite's integer overflow: reading the view fails as a failing procedure does.
+        If pcHow = "throws" Then Answer(pcProc, "SELECT abs(-9223372036854775808)")
+        If pcHow = "refuses" Then Refuses(loApp, pcProc, "OS020", "Refused")
+        Dim loBody As Object = New With {.CPROPERTY_ID = "P1", .CVENDOR_ID = "V1", .CTENANT_ID = "T1", .CREFERENCE_NO = "ORD-1", .CPRODUCT_NAME = "Tea",
+                                         .CUPDATE_BY = "u1", .OPHOTO = If(pcRoute = "OSI00100/insertProduct", PHOTO, Nothing)}
+        If pcRoute = "OST00100/insertOrder" Then loBody = NewOrder(New With {.CPRODUCT_ID = "PR1", .IORDERING_PRODUCT_QUANTITY = 1}, New With {.CPRODUCT_ID = "PR2", .IORDERING_PRODUCT_QUANTITY = 1})
+
+        Assert.False(loApp.Post("api/" & pcRoute, loBody, loApp.PublicToken()).IsSuccessStatusCode)
+        Dim laCalls = Calls()
+        Assert.Equal(piCalls, laCalls.Length)
+        Assert.StartsWith(pcProc & " ", laCalls.Last())
+        Assert.Equal(0, loApp.Exec("SELECT * FROM STORAGE_DATA_TABLE").Rows.Count)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         loApp.Dispose()
     End Sub

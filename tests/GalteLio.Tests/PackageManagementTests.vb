@@ -148,12 +148,26 @@ Public Class PackageManagementTests
     End Sub
 
     <Fact>
+    Public Sub A_refusing_procedure_fails_insertPackageIn_before_the_photo_and_the_priority_list()
+        loApp.Exec("INSERT INTO STORAGE_DATA_SETUP VALUES ('RCD', '0', '')")
+        Refuses(loApp, "RSP_PM_INSERT_PACKAGE_IN", "PM020", "Unit not found")
+        Refuses(loApp, "RSP_PM_GET_PRRTY_PKG_IN_LIST", "PM021", "No access")
+        For Each lcApi In {"api/v1_PMI00100/", "api/v2_PMI00100/"}
+            Dim loResp = loApp.Post(lcApi & "insertPackageIn", New With {.CPROPERTY_ID = "P1", .CPOSITION_NAME = "CENTRAL", .OPHOTO = New Byte() {1}}, loApp.PublicToken())
+            Assert.Contains("Unit not found", loResp.Content.ReadAsStringAsync().Result)
+            Assert.Equal(0L, loApp.Exec("SELECT COUNT(*) FROM STORAGE_DATA_TABLE").Rows(0)(0))
+        Next
+        Assert.Contains("No access", loApp.Post("api/v1_PMI00100/getPriorityPackageInList", New With {.CPROPERTY_ID = "P1"}, loApp.PublicToken()).Content.ReadAsStringAsync().Result)
+    End Sub
+
+    <Fact>
     Public Sub PackageOut_jobs_store_the_photo_call_their_procedures_and_list()
         loApp.Exec("INSERT INTO STORAGE_DATA_SETUP VALUES ('RCD', '0', '');" &
                    "INSERT INTO PMT_PACKAGE_OUT_DT (CREFERENCE_NO, CPOSITION_NAME) VALUES ('PO001', 'CENTRAL')")
-        For Each lcProc In {"RSP_PM_INSERT_PACKAGE_OUT", "RSP_PM_PROCEED_PACKAGE_OUT"}
-            Proc(lcProc, "'PO001' AS CREFERENCE_NO, 'CENTRAL' AS CPOSITION_NAME")
-        Next
+        Proc("RSP_PM_INSERT_PACKAGE_OUT", "'PO001' AS CREFERENCE_NO, 'CENTRAL' AS CPOSITION_NAME")
+        ' Proceeding answers the parcel's next position, whose row gets the photo.
+        Proc("RSP_PM_PROCEED_PACKAGE_OUT", "'PO001' AS CREFERENCE_NO, 'TOWER' AS CPOSITION_NAME")
+        loApp.Exec("INSERT INTO PMT_PACKAGE_OUT_DT (CREFERENCE_NO, CPOSITION_NAME) VALUES ('PO001', 'TOWER')")
         Dim loPar = New With {.CPROPERTY_ID = "P1", .CREFERENCE_NO = "PO001", .CBUILDING_ID = "B1", .CUNIT_ID = "U101",
             .CBUILDING_NAME = "Tower A", .CPACKAGE_CATEGORY = "DOC", .CSENDER_NAME = "Ann", .CNOTE = "n", .CCREATE_BY = "guard1",
             .CPOSITION_NAME = "CENTRAL", .CUPDATE_BY = "guard2", .CCANCEL_NOTE = "wrong", .CPACKAGE_DATE_FROM = "20240101",
@@ -165,6 +179,8 @@ Public Class PackageManagementTests
         Assert.Equal(New Byte() {4, 5, 6}, Download(lcId).Content.ReadAsByteArrayAsync().Result)
 
         Run("api/PMI00100/proceedPackageOut", loPar)
+        Assert.Equal(loApp.Exec("SELECT CSTORAGE_ID FROM PMT_PACKAGE_OUT_DT WHERE CPOSITION_NAME = 'TOWER'").Rows(0)(0),
+                     loApp.Exec("SELECT CSTORAGE_ID FROM STORAGE_DATA_TABLE WHERE CKEY01 = 'PO001' AND CKEY02 = 'TOWER'").Rows(0)(0))
         Run("api/PMI00100/cancelPackageOut", loPar)
         Assert.Equal("RCD|P1|PO001|B1|U101|CENTRAL|n|guard2", Args("RSP_PM_PROCEED_PACKAGE_OUT"))
         Assert.Equal("RCD|P1|PO001|B1|U101|CENTRAL|wrong|guard2", Args("RSP_PM_CANCEL_PACKAGE_OUT"))

@@ -138,7 +138,7 @@ Public Class PackageManagementV2Tests
     <Fact>
     Public Sub PackageOut_jobs_completeFromTower_lists_by_order_type_and_the_v2_detail()
         loApp.Exec("INSERT INTO STORAGE_DATA_SETUP VALUES ('RCD', '0', '');" &
-                   "INSERT INTO PMT_PACKAGE_IN_DT (CREFERENCE_NO, CPOSITION_NAME) VALUES ('PO500', 'TOWER')")
+                   "INSERT INTO PMT_PACKAGE_OUT_DT (CREFERENCE_NO, CPOSITION_NAME) VALUES ('PO500', 'TOWER')")
         For Each lcProc In {"RSP_PM_INSERT_PACKAGE_OUT", "RSP_PM_PROCEED_PACKAGE_OUT", "RSP_PM_CMPLT_FROM_TWR_PKG_OUT"}
             Answers(loApp, lcProc, "SELECT 'PO500' AS CREFERENCE_NO, 'TOWER' AS CPOSITION_NAME")
         Next
@@ -153,13 +153,13 @@ Public Class PackageManagementV2Tests
         AssertLogged(loApp, "RSP_PM_INSERT_PACKAGE_OUT", "RCD", "P2", "B2", "U202", "Tower B", "FOOD", "Cy", "fragile", "guard9")
         AssertLogged(loApp, "RSP_PM_CANCEL_PACKAGE_OUT", "RCD", "P2", "PO500", "B2", "U202", "TOWER", "gone", "guard8")
 
-        ' completePackageOutFromTower keeps its photo under the package-in data type and table.
+        ' completePackageOutFromTower keeps its photo under the package-out data type and table.
         PostVoid(loApp, V2 & "completePackageOutFromTower", New With {.CPROPERTY_ID = "P2", .CREFERENCE_NO = "PO500", .CBUILDING_ID = "B2",
             .CUNIT_ID = "U202", .CPOSITION_NAME = "TOWER", .CNOTE = "handed", .CUPDATE_BY = "guard8", .OPHOTO = New Byte() {3, 1}})
         AssertLogged(loApp, "RSP_PM_CMPLT_FROM_TWR_PKG_OUT", "RCD", "P2", "PO500", "B2", "U202", "TOWER", "handed", "guard8")
-        Dim loFile = Stored("PMT_PACKAGE_IN_DT", "PO500", "TOWER")
+        Dim loFile = Stored("PMT_PACKAGE_OUT_DT", "PO500", "TOWER")
         Assert.Equal(New Byte() {3, 1}, loFile("ODATA"))
-        Assert.Equal(loFile("CSTORAGE_ID").ToString(), StorageIdOf("PMT_PACKAGE_IN_DT", "PO500"))
+        Assert.Equal(loFile("CSTORAGE_ID").ToString(), StorageIdOf("PMT_PACKAGE_OUT_DT", "PO500"))
 
         Answers(loApp, "RSP_PM_GET_PRRTY_PKG_OUT_LIST", "SELECT 'PO500' AS CREFERENCE_NO")
         Assert.Equal("PO500", loApp.PostJson(V2 & "getPriorityPackageOutList", loPar)(0)("CREFERENCE_NO").ToString())

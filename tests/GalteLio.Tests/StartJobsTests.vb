@@ -84,6 +84,18 @@ Public Class StartJobsTests
         Assert.Equal(pcCode, JObject.Parse(loResp.Content.ReadAsStringAsync().Result)("error")("code").ToString())
     End Sub
 
+    ''' <summary>Writes, the vendors' users and the test mail sit behind the public token too.</summary>
+    <Theory>
+    <InlineData("api/PMI00100/insertPackageIn")>
+    <InlineData("api/bcs-oa2b2b-v1/B2BapproveDocument")>
+    <InlineData("api/OSI00100/deleteProduct")>
+    <InlineData("api/OSI00100/updateProduct")>
+    <InlineData("api/OSM00100/getVendorUserDetail")>
+    <InlineData("api/JokulCheckout/tesSendMail")>
+    Public Sub Authorization_guards(pcRoute As String)
+        Assert.Equal(HttpStatusCode.Unauthorized, loApp.Post(pcRoute, New Object(), Nothing).StatusCode)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         loApp.Dispose()
     End Sub

@@ -169,7 +169,6 @@ Namespace Controllers
 
         <HttpPost>
         <Route("B2BrejectDocument")>
-        <OverrideAuthorization>
         Public Function B2BrejectDocument(<FromBody> poParam As B2BrejectDocumentDTO) As B2BgetPublicResultDTO
             Dim loEx As New R_Exception
 
@@ -248,7 +247,6 @@ Namespace Controllers
 
         <HttpPost>
         <Route("B2BapproveDocument")>
-        <OverrideAuthorization>
         Public Function B2BapproveDocument(<FromBody> poParam As B2BapproveDocumentDTO) As B2BgetPublicResultDTO
             Dim loEx As New R_Exception
 

@@ -32,7 +32,11 @@ Namespace Controllers
                 loRtn = loCls.AdminLogin(poPar)
 
                 '=========== Token Section =================
-                loTokenPar = CType(HttpContext.Current.Application(R_PublicTokenConstant.APPLICATION_TOKEN_PARAMETER_NAME), R_WebAPIUtility.R_TokenGeneratorParameter)
+                ' The application's parameters are shared by every request: the token is made on a copy.
+                Dim loAppTokenPar = CType(HttpContext.Current.Application(R_PublicTokenConstant.APPLICATION_TOKEN_PARAMETER_NAME), R_WebAPIUtility.R_TokenGeneratorParameter)
+                loTokenPar = New R_WebAPIUtility.R_TokenGeneratorParameter With {.ExpiredMode = loAppTokenPar.ExpiredMode, .ExpiredValue = loAppTokenPar.ExpiredValue,
+                    .ExpiredToleranceValueInMinutes = loAppTokenPar.ExpiredToleranceValueInMinutes, .SecretCode = loAppTokenPar.SecretCode,
+                    .TokenAudience = loAppTokenPar.TokenAudience, .TokenIssuer = loAppTokenPar.TokenIssuer}
 
                 ' A token is generated only after AdminLogin returned without throwing. It carries
                 ' the property ID as CoId, the admin ID as UserId and the fixed role "AdminRole".

@@ -109,7 +109,6 @@ Namespace Controllers
 
         End Function
 
-        <OverrideAuthorization>
         <Route("tesSendMail")>
         <HttpPost>
         Public Function tesSendMail(<FromBody()> ByVal poParam As PaymentDTO)

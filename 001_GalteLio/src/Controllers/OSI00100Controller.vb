@@ -44,7 +44,6 @@ Namespace Controllers
             Return loRtn
         End Function
 
-        <OverrideAuthorization>
         <Route("deleteProduct")>
         <HttpPost()>
         Public Sub deleteProduct(poPar As deleteProductDTO)
@@ -60,7 +59,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <Route("insertProduct")>
         <HttpPost()>
         Public Sub insertProduct(poPar As insertProductDTO)
@@ -76,7 +74,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <Route("updateProduct")>
         <HttpPost()>
         Public Sub updateProduct(poPar As updateProductDTO)
@@ -92,7 +89,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <Route("updateProductProfitSharing")>
         <HttpPost()>
         Public Sub updateProductProfitSharing(poPar As updateProductProfitSharingDTO)

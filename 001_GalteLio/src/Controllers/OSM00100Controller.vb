@@ -41,7 +41,6 @@ Namespace Controllers
 
         <HttpPost>
         <Route("getVendorUserList")>
-        <OverrideAuthorization>
         Public Function getVendorUserList(poPar As getVendorUserListDTO) As List(Of getVendorUserListResultDTO)
             Dim lcErr As New R_Common.R_Exception
             Dim loResult As New List(Of getVendorUserListResultDTO)
@@ -58,7 +57,6 @@ Namespace Controllers
 
         <HttpPost>
         <Route("getVendorUserDetail")>
-        <OverrideAuthorization>
         Public Function getVendorUserDetail(poPar As getVendorUserDetailDTO) As getVendorUserDetailResultDTO
             Dim lcErr As New R_Common.R_Exception
             Dim loResult As New getVendorUserDetailResultDTO

@@ -17,7 +17,6 @@ Namespace Controllers
 
 #Region "Method Package Category"
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getPackageCategoriesList")>
         Public Function getPackageCategoriesList() As List(Of PackageManagementBack.getPackageCategoriesListResultDTO)
@@ -43,7 +42,6 @@ Namespace Controllers
 
 #Region "Method Package In"
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getTenantPackageList")>
         Public Function getTenantPackageList(ByVal poPar As getTenantPackageListDTO) As List(Of PackageManagementBack.getTenantPackageListResultDTO)
@@ -65,7 +63,6 @@ Namespace Controllers
             Return loResult
         End Function
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getSystemParameter")>
         Public Function getSystemParameter(ByVal poPar As getSystemParameterDTO) As PackageManagementBack.getSystemParameterResultDTO
@@ -87,7 +84,6 @@ Namespace Controllers
             Return loResult
         End Function
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getBuildingList")>
         Public Function getBuildingList(ByVal poPar As getBuildingListDTO) As List(Of PackageManagementBack.getBuildingListResultDTO)
@@ -109,7 +105,6 @@ Namespace Controllers
             Return loResult
         End Function
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getFloorList")>
         Public Function getFloorList(ByVal poPar As getFloorListDTO) As List(Of PackageManagementBack.getFloorListResultDTO)
@@ -131,7 +126,6 @@ Namespace Controllers
             Return loResult
         End Function
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getUnitList")>
         Public Function getUnitList(ByVal poPar As getUnitListDTO) As List(Of PackageManagementBack.getUnitListResultDTO)
@@ -153,7 +147,6 @@ Namespace Controllers
             Return loResult
         End Function
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("insertPackageIn")>
         Public Sub insertPackageIn(ByVal poPar As insertPackageInDTO)
@@ -174,7 +167,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("proceedPackageIn")>
         Public Sub proceedPackageIn(ByVal poPar As proceedPackageInDTO)
@@ -194,7 +186,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("cancelPackageIn")>
         Public Sub cancelPackageIn(ByVal poPar As cancelPackageInDTO)
@@ -214,7 +205,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getPriorityPackageInList")>
         Public Function getPriorityPackageInList(ByVal poPar As getPriorityPackageInListDTO) As List(Of getPriorityPackageInListResultDTO)
@@ -236,7 +226,6 @@ Namespace Controllers
             Return loResult
         End Function
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getPackageInDetail")>
         Public Function getPackageInDetail(ByVal poPar As getPackageInDetailDTO) As getPackageInDetailResultDTO
@@ -258,7 +247,6 @@ Namespace Controllers
             Return loResult
         End Function
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("modifyPackageIn")>
         Public Sub modifyPackageIn(ByVal poPar As modifyPackageInDTO)
@@ -278,7 +266,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("completeFromCentralPackageIn")>
         Public Sub completeFromCentralPackageIn(ByVal poPar As completeFromCentralPackageInDTO)
@@ -298,7 +285,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getValidatePackageIn")>
         Public Function getValidatePackageIn(ByVal poPar As getValidatePackageInDTO) As getValidatePackageInResultDTO
@@ -324,7 +310,6 @@ Namespace Controllers
 
 #Region "Method Package Out"
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("insertPackageOut")>
         Public Sub insertPackageOut(ByVal poPar As insertPackageOutDTO)
@@ -345,7 +330,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("proceedPackageOut")>
         Public Sub proceedPackageOut(ByVal poPar As proceedPackageOutDTO)
@@ -365,7 +349,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("cancelPackageOut")>
         Public Sub cancelPackageOut(ByVal poPar As cancelPackageOutDTO)
@@ -385,7 +368,6 @@ Namespace Controllers
             loEx.ThrowExceptionIfErrors()
         End Sub
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getPriorityPackageOutList")>
         Public Function getPriorityPackageOutList(ByVal poPar As getPriorityPackageOutListDTO) As List(Of getPriorityPackageOutListResultDTO)
@@ -407,7 +389,6 @@ Namespace Controllers
             Return loResult
         End Function
 
-        <OverrideAuthorization>
         <HttpPost>
         <Route("getPackageOutDetail")>
         Public Function getPackageOutDetail(ByVal poPar As getPackageOutDetailDTO) As getPackageOutDetailResultDTO

@@ -36,7 +36,10 @@ Namespace Controllers
                     Exit Try
                 End If
 
-                Dim lotkenPar As R_Web.API.R_WebAPIUtility.R_TokenGeneratorParameter = HttpContext.Current.Application.Item(R_PublicTokenConstant.APPLICATION_TOKEN_PARAMETER_NAME)
+                ' The application's parameters are shared by every request: the token is made on a copy.
+                Dim loAppTokenPar As R_Web.API.R_WebAPIUtility.R_TokenGeneratorParameter = HttpContext.Current.Application.Item(R_PublicTokenConstant.APPLICATION_TOKEN_PARAMETER_NAME)
+                Dim lotkenPar As New R_Web.API.R_WebAPIUtility.R_TokenGeneratorParameter With {.ExpiredMode = loAppTokenPar.ExpiredMode,
+                    .ExpiredValue = loAppTokenPar.ExpiredValue, .ExpiredToleranceValueInMinutes = loAppTokenPar.ExpiredToleranceValueInMinutes}
                 With lotkenPar
                     .SecretCode = R_PublicTokenConstant.PUBLIC_SECRET_CODE
                     .TokenAudience = R_PublicTokenConstant.PUBLIC_TOKEN_AUDIENCE
