@@ -26,6 +26,7 @@ namespace RAuthProvider.Tests
         [InlineData("wrong secret", HttpStatusCode.Unauthorized, "Invalid signature")]
         [InlineData("unknown client", HttpStatusCode.Unauthorized, "Authentication failed")]
         [InlineData("timestamp 400 s old", HttpStatusCode.Unauthorized, "Request timestamp expired")]
+        [InlineData("signed body, other body sent", HttpStatusCode.Unauthorized, "Invalid signature")]
         public async Task Hmac_filter_passes_a_signed_request_and_refuses_the_rest(string pcCase, HttpStatusCode peExpected, string pcReason)
         {
             HMACAuthenticationAttribute.SetClientSecretProvider(new OneClient());
@@ -40,7 +41,8 @@ namespace RAuthProvider.Tests
                 Body = Body
             });
 
-            var loRequest = new HttpRequestMessage(HttpMethod.Post, "probe/hmac") { Content = new StringContent(Body, Encoding.UTF8, "application/json") };
+            string lcSent = pcCase == "signed body, other body sent" ? "{\"grant_type\":\"refresh_token\"}" : Body;
+            var loRequest = new HttpRequestMessage(HttpMethod.Post, "probe/hmac") { Content = new StringContent(lcSent, Encoding.UTF8, "application/json") };
             if (pcCase != "no headers")
             {
                 loRequest.Headers.Add("X-CLIENT-ID", lcClient);

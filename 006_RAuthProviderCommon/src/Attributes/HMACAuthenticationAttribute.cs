@@ -17,10 +17,6 @@ namespace R_AuthProviderCommon.Attributes
     public class HMACAuthenticationAttribute : Attribute, IAuthenticationFilter
     {
         private static R_IAuthService _authService;
-        private static readonly string _body = JsonConvert.SerializeObject(new Dictionary<string, string>()
-        {
-            { "grant_type", "client_credentials" }
-        });
 
         public bool AllowMultiple => false;
 
@@ -58,7 +54,7 @@ namespace R_AuthProviderCommon.Attributes
                     ClientId = clientId,
                     ClientSecret = _authService.GetClientSecret(clientId),
                     Timestamp = timestamp,
-                    Body = _body
+                    Body = request.Content.ReadAsStringAsync().Result // the posted body, e.g. {"grant_type":"client_credentials"}
                 };
 
                 // Verify the signature
