@@ -64,7 +64,15 @@ namespace R_AuthProviderCommon.Helpers
         {
             var lcGeneratedSignature = R_GetHeaderSignature(poSignatureParameter);
 
-            return SecureCompare(ConvertHexStringToBytes(pcHeaderSignature), ConvertHexStringToBytes(lcGeneratedSignature));
+            try
+            {
+                return SecureCompare(ConvertHexStringToBytes(pcHeaderSignature), ConvertHexStringToBytes(lcGeneratedSignature));
+            }
+            catch (Exception)
+            {
+                // Missing, odd-length or non-hex header signature
+                return false;
+            }
         }
 
         /// <summary>
