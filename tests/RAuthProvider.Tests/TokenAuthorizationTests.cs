@@ -24,15 +24,15 @@ namespace RAuthProvider.Tests
         private static string CompanyToken(string pcCompany) =>
             R_AuthHelper.R_GenerateJWT(new Dictionary<string, string> { { "CCOMPANY_ID", pcCompany } }).access_token;
 
-        /// <summary>A token signed with the configured key whose lifetime ended a minute ago.</summary>
-        private static string ExpiredToken()
+        /// <summary>A token signed with the configured key (or the one given) whose lifetime ended a minute ago.</summary>
+        private static string ExpiredToken(string pcKey = null)
         {
             long liNow = DateTimeOffset.UtcNow.ToUnixTimeSeconds();
             string lcPayload = JsonConvert.SerializeObject(new Dictionary<string, object>
             {
                 { "iss", Section.Issuer }, { "aud", Section.Audience }, { "exp", liNow - 60 }, { "iat", liNow - 960 }, { "CCOMPANY_ID", "RCD" }
             });
-            var loKey = new SymmetricSecurityKey(Encoding.UTF8.GetBytes(Section.JwtSecretKey));
+            var loKey = new SymmetricSecurityKey(Encoding.UTF8.GetBytes(pcKey ?? Section.JwtSecretKey));
             return new JsonWebTokenHandler().CreateToken(lcPayload, new SigningCredentials(loKey, "HS256"));
         }
 
@@ -48,6 +48,7 @@ namespace RAuthProvider.Tests
         [InlineData("probe/jwt-company", "valid", "XYZ", "Invalid custom claims")]
         [InlineData("probe/jwt-partner", "partner", null, "OK")]
         [InlineData("probe/jwt-partner", "valid", null, Invalid)]
+        [InlineData("probe/jwt-partner", "partner expired", null, Invalid)]
         public async Task Token_authorization_runs_a_valid_JWT_and_refuses_the_rest(string pcPath, string pcToken, string pcCompanyHeader, string pcReason)
         {
             var loRequest = new HttpRequestMessage(HttpMethod.Get, pcPath);
@@ -63,6 +64,7 @@ namespace RAuthProvider.Tests
                         R_AuthHelper.R_GenerateJWT(PartnerTokenAuthorizationAttribute.PartnerKey, new Dictionary<string, string>()).access_token);
                     break;
                 case "expired": loRequest.Headers.Authorization = new AuthenticationHeaderValue("Bearer", ExpiredToken()); break;
+                case "partner expired": loRequest.Headers.Authorization = new AuthenticationHeaderValue("Bearer", ExpiredToken(PartnerTokenAuthorizationAttribute.PartnerKey)); break;
             }
             if (pcCompanyHeader != null) loRequest.Headers.Add("CCOMPANY_ID", pcCompanyHeader);
 

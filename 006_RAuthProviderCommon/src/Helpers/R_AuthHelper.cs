@@ -471,7 +471,7 @@ namespace R_AuthProviderCommon.Helpers
         }
 
         // Helper method to merge provided parameters with default parameters.
-        // Fallback to default parameters if a parameter is not provided.
+        // Fallback to default parameters if a parameter is not provided (left as a new TokenValidationParameters holds it).
         private static TokenValidationParameters MergeTokenValidationParameters(TokenValidationParameters defaultParams, TokenValidationParameters overrideParams)
         {
             if (overrideParams == null)
@@ -480,11 +480,13 @@ namespace R_AuthProviderCommon.Helpers
             }
 
             var mergedParams = new TokenValidationParameters();
+            var blankParams = new TokenValidationParameters();
             foreach (var prop in typeof(TokenValidationParameters).GetProperties())
             {
                 if (prop.CanRead && prop.CanWrite)
                 {
                     var overrideValue = prop.GetValue(overrideParams);
+                    if (Equals(overrideValue, prop.GetValue(blankParams))) overrideValue = null;
                     var defaultValue = prop.GetValue(defaultParams);
                     if ((overrideValue ?? defaultValue) != null) prop.SetValue(mergedParams, overrideValue ?? defaultValue);
                 }
