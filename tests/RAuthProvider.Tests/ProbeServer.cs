@@ -21,6 +21,9 @@ namespace RAuthProvider.Tests
 
         [HttpGet, Route("probe/jwt-partner"), PartnerTokenAuthorization]
         public string JwtPartner() => "jwt partner ok";
+
+        [HttpGet, Route("probe/jwt-throws"), TokenAuthorization]
+        public string JwtThrows() => throw new InvalidOperationException("the action failed");
     }
 
     /// <summary>A caller's TokenAuthorization that also wants the CCOMPANY_ID header to match the token's claim.</summary>

@@ -49,6 +49,7 @@ namespace RAuthProvider.Tests
         [InlineData("probe/jwt-partner", "partner", null, "OK")]
         [InlineData("probe/jwt-partner", "valid", null, Invalid)]
         [InlineData("probe/jwt-partner", "partner expired", null, Invalid)]
+        [InlineData("probe/jwt-throws", "valid", null, "Internal Server Error")]
         public async Task Token_authorization_runs_a_valid_JWT_and_refuses_the_rest(string pcPath, string pcToken, string pcCompanyHeader, string pcReason)
         {
             var loRequest = new HttpRequestMessage(HttpMethod.Get, pcPath);
@@ -71,7 +72,8 @@ namespace RAuthProvider.Tests
             using (var loClient = ProbeServer.NewClient())
             {
                 var loResponse = await loClient.SendAsync(loRequest);
-                Assert.Equal(pcReason == "OK" ? HttpStatusCode.OK : HttpStatusCode.Unauthorized, loResponse.StatusCode);
+                Assert.Equal(pcReason == "OK" ? HttpStatusCode.OK
+                    : pcReason == "Internal Server Error" ? HttpStatusCode.InternalServerError : HttpStatusCode.Unauthorized, loResponse.StatusCode);
                 Assert.Equal(pcReason, loResponse.ReasonPhrase);
                 if (pcReason == "OK") Assert.Contains(" ok", await loResponse.Content.ReadAsStringAsync());
             }

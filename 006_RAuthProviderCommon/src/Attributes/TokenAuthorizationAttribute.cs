@@ -96,14 +96,14 @@ namespace R_AuthProviderCommon.Attributes
                 {
                     return new AuthorizationFailureResult("Invalid custom claims", request).ExecuteAsync(cancellationToken).Result;
                 }
-
-                // Call the continuation (next action in the pipeline)
-                return await continuation();
             }
             catch (Exception)
             {
                 return new AuthenticationFailureResult("Authentication failed", request).ExecuteAsync(cancellationToken).Result;
             }
+
+            // Call the continuation (next action in the pipeline)
+            return await continuation();
         }
     }
 }
