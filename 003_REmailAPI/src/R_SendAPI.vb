@@ -75,7 +75,7 @@ Public Class R_SendAPI
             loEmailList = loDb.SqlExecObjectQuery(Of EmailDTO)(lcQuery)
             For Each loEmail In loEmailList
                 Try
-                    Logger.Log.Info("call R_SendById(" & loEmail.CEMAIL_SUBJECT.Trim & " id:" & loEmail.CEMAIL_ID.ToString.Trim & ")")
+                    Logger.Log.Info("call R_SendById(" & Trim(loEmail.CEMAIL_SUBJECT) & " id:" & loEmail.CEMAIL_ID.ToString.Trim & ")")
                     R_SendById(loEmail.CEMAIL_ID)
                 Catch ex As Exception
                     Logger.Log.Debug("Start Error, but next record")
@@ -116,7 +116,7 @@ Public Class R_SendAPI
                 loEx.Add("001", "Email with Id " & pcId.Trim & " not found")
                 GoTo Finally_Command
             End If
-            Logger.Log.Debug("Check Valid Date :" & loData.CVALID_UNTIL.Trim)
+            Logger.Log.Debug("Check Valid Date :" & Trim(loData.CVALID_UNTIL))
             ' An expired entry is never sent. The empty branch falls through to Delete_Record, so
             ' the row is removed.
             If Not String.IsNullOrWhiteSpace(loData.CVALID_UNTIL) AndAlso loData.CVALID_UNTIL < Today.ToString("yyyyMMdd") Then
@@ -137,7 +137,7 @@ Public Class R_SendAPI
                 Select Case loData.CSTATUS.Trim
                     Case "00"
                     Case "01"
-                        Logger.Log.Debug("Check Process Date :" & loData.CPROCESS_DATE.Trim)
+                        Logger.Log.Debug("Check Process Date :" & Trim(loData.CPROCESS_DATE))
                         If Not String.IsNullOrWhiteSpace(loData.CPROCESS_DATE) Then
                             If loData.CPROCESS_DATE.Trim = Today.ToString("yyyyMMdd") Then
                                 Logger.Log.Debug("Not Send, process by others")
@@ -149,14 +149,18 @@ Public Class R_SendAPI
                         GoTo Finally_Command
                 End Select
                 Logger.Log.Debug("Set Process Status and Process Date")
-                ' Claims the row before sending so a concurrent run on the same day skips it. If
+                ' Claims the row before sending so a concurrent run on the same day skips it: a run
+                ' that read the row before another claimed it today changes no row and skips it. If
                 ' sending fails, the error path below resets CSTATUS to '00'.
                 lcQuery = "Update GST_EMAIL_OUTBOX Set CSTATUS='01', " &
                           "CPROCESS_DATE='{1}'  " &
-                          "where CEMAIL_ID='{0}'"
+                          "where CEMAIL_ID='{0}' and (CSTATUS<>'01' or CPROCESS_DATE is null or CPROCESS_DATE<>'{1}')"
 
                 Dim lcExecQuery = String.Format(lcQuery, SqlText(pcId), Today.ToString("yyyyMMdd"))
-                loDb.SqlExecNonQuery(lcExecQuery, loConn, False, 0)
+                If loDb.SqlExecNonQuery(lcExecQuery, loConn, False, 0) = 0 Then
+                    Logger.Log.Debug("Not Send, process by others")
+                    GoTo Finally_Command
+                End If
                 Logger.Log.Debug("Get Email Attachment")
                 lcQuery = "Select * from GST_EMAIL_ATTACHMENT where CEMAIL_ID={0}"
                 loData.Attachments = loDb.SqlExecObjectQuery(Of EmailAttachmentDTO)(lcQuery, loConn, False, pcId.Trim)

@@ -195,6 +195,36 @@ Public Class JokulJobsTests
         End If
     End Sub
 
+    <Fact>
+    Public Sub SendById_sends_once_when_two_runs_read_the_row()
+        QueueRow("M1", "a@example.com")
+        Dim loSecondRun As New SecondRunAtClaim()
+        Trace.Listeners.Add(loSecondRun)
+        Try
+            Call New R_EmailAPI.R_SendAPI("key").R_SendById("M1")
+        Finally
+            Trace.Listeners.Remove(loSecondRun)
+        End Try
+        Assert.Single(Mails())
+        Assert.Equal(0, Outbox().Rows.Count)
+    End Sub
+
+    ''' <summary>A second run of the row, started when the first has read it and is about to claim it.</summary>
+    Private Class SecondRunAtClaim
+        Inherits TraceListener
+        Private llStarted As Boolean
+
+        Public Overrides Sub Write(message As String)
+        End Sub
+
+        Public Overrides Sub WriteLine(message As String)
+            If Not llStarted AndAlso message.EndsWith("- Set Process Status and Process Date") Then
+                llStarted = True
+                Call New R_EmailAPI.R_SendAPI("key").R_SendById("M1")
+            End If
+        End Sub
+    End Class
+
     Public Sub Dispose() Implements IDisposable.Dispose
         loExt.Dispose()
         loApp.Dispose()
