@@ -68,7 +68,10 @@ Public Class JokulController
                 End If
             End If
         Catch ex As Exception
+            loEx.Add(ex)
+            Logger.Log.Error(loEx)
         End Try
+        loEx.ThrowExceptionIfErrors()
     End Function
 
     Private Function getheader(coll As NameValueCollection) As NotifyHeaderDTO

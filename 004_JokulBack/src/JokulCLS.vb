@@ -94,9 +94,12 @@ Public Class JokulCLS
 
             loEx.Add(ex)
 
-            ' The first recorded error's description is expected to hold the gateway's JSON error
-            ' body.
-            loJokulStatusError = JsonConvert.DeserializeObject(Of JokulStatusError)(loEx.ErrorList(0).ErrDescp.ToString())
+            ' The first recorded error's description holds the gateway's JSON error body when the
+            ' gateway answered one. Any other error is raised below as it is.
+            Try
+                loJokulStatusError = JsonConvert.DeserializeObject(Of JokulStatusError)(loEx.ErrorList(0).ErrDescp.ToString())
+            Catch loJsonEx As JsonException
+            End Try
 
             If (loJokulStatusError.error IsNot Nothing) Then
                 ' data_not_found is recorded as an EXPIRED notification for the original request
@@ -177,7 +180,7 @@ Public Class JokulCLS
             ' CWEB_APP decides which module's record is linked to the new request id. Any other
             ' value links nothing, and the payment is still requested.
             If (poParam.CWEB_APP = "DIGITAL_POST") Then
-                Me.UpdatePaymentPurchacePaymentRequest(poParam.CREF_NO, poParam.CLOGIN_ID, poParam.CREF_NO, loPaymentRequest.CREQUEST_ID)
+                Me.UpdatePaymentPurchacePaymentRequest(poParam.CREF_CO_ID, poParam.CLOGIN_ID, poParam.CREF_NO, loPaymentRequest.CREQUEST_ID)
             End If
             If (poParam.CWEB_APP = "BOOKING_FACILITY") Then
                 Me.UpdatePaymentFacilityRequest(poParam.CLOGIN_ID, poParam.CREF_NO)
@@ -420,7 +423,7 @@ Public Class JokulCLS
                         End If
                     End If
 
-                    If .response.payment IsNot Nothing Then
+                    If .response.order IsNot Nothing Then
                         If .response.order.session_id IsNot Nothing Then
                             CSESSION_ID = .response.order.session_id
                         End If
@@ -534,9 +537,9 @@ Public Class JokulCLS
                 ' and a masked card number goes in the card column. Card token and response,
                 ' approval and message codes are taken for CREDIT_CARD only.
                 If poParam.service.id = "VIRTUAL_ACCOUNT" Then
-                    lcAccountOrCardNo = poParam.virtual_account_info.virtual_account_number
+                    If poParam.virtual_account_info IsNot Nothing Then lcAccountOrCardNo = poParam.virtual_account_info.virtual_account_number
                 ElseIf poParam.service.id = "CREDIT_CARD" Then
-                    lcCardNo = poParam.card_payment.masked_card_number
+                    If poParam.card_payment IsNot Nothing Then lcCardNo = poParam.card_payment.masked_card_number
 
                     If poParam.card IsNot Nothing Then
                         If poParam.card.token IsNot Nothing Then
@@ -562,7 +565,7 @@ Public Class JokulCLS
                         End If
                     End If
                 ElseIf poParam.service.id = "DIRECT_DEBIT" Then
-                    lcCardNo = poParam.card_payment.masked_card_number
+                    If poParam.card_payment IsNot Nothing Then lcCardNo = poParam.card_payment.masked_card_number
                 End If
 
                 ' The thirteen values are positional and must stay in the order the procedure
@@ -685,7 +688,7 @@ Public Class JokulCLS
 
     ''' <summary>
     ''' Checks the notification signature and records the payment only if it matches. Errors are
-    ''' logged and not raised, and the function has no declared return type, so it returns Nothing.
+    ''' logged and raised, and the function has no declared return type, so it returns Nothing.
     ''' </summary>
     Public Function JokulNotify(CLOGIN_ID As String, poParam As NotifyBodyDTO, poHeader As NotifyHeaderDTO, dataJason As String, poCredentialPar As DOKU_CREDENTIAL_DTO)
 
@@ -736,6 +739,7 @@ Public Class JokulCLS
             Next
 
         End Try
+        loEx.ThrowExceptionIfErrors()
 
     End Function
 

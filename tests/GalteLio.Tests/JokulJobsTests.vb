@@ -57,17 +57,19 @@ Public Class JokulJobsTests
         Return poRequest("headers")(pcName).ToString()
     End Function
 
-    <Fact>
-    Public Sub GeneratePaymentCode_signs_posts_stores_and_returns_the_checkout()
+    <Theory>
+    <InlineData("BOOKING_FACILITY", "RSP_BF_UPDATE_PAYMENT_FACILITY_REQUEST", "[""U1"",""INV-1""]")>
+    <InlineData("DIGITAL_POST", "RSP_DP_UPDATE_PURCHASE_PAYMENT_REQUEST", "[""P1"",""U1"",""INV-1"",""REQ-1""]")>
+    Public Sub GeneratePaymentCode_signs_posts_stores_and_returns_the_checkout(pcWebApp As String, pcLinkProc As String, pcLinkArgs As String)
         loApp.Exec("CREATE TABLE RSP_PG_CREATE_PAYMENT_REQUEST_JOKUL AS SELECT 'REQ-1' CREQUEST_ID")
         Dim loRtn = loApp.PostJson("api/JokulCheckout/JokulGeneratePaymentCode", New With {.CLOGIN_ID = "U1", .CREQUEST_TYPE = "BOOKING_FACILITY", .CREF_CO_ID = "P1",
-            .CREF_NO = "INV-1", .CCURRENCY_CODE = "IDR", .IAMOUNT = 150000, .CWEB_APP = "BOOKING_FACILITY", .CCUSTOMERNAME = "Ann Lee", .CEMAIL = "ann@example.com"})
+            .CREF_NO = "INV-1", .CCURRENCY_CODE = "IDR", .IAMOUNT = 150000, .CWEB_APP = pcWebApp, .CCUSTOMERNAME = "Ann Lee", .CEMAIL = "ann@example.com"})
         Dim lcUrl = loRtn("response")("payment")("url").ToString()
         Assert.StartsWith(loExt.BaseUrl & "/checkout/", lcUrl)
 
         Assert.Equal("[""P1""]", Calls("RSP_BF_GET_PROPERTY_CONFIG_JOKUL").Single().ToString(Formatting.None))
         Assert.Equal("[""U1"",""BOOKING_FACILITY"",""INV-1"",""IDR"",150000]", Calls("RSP_PG_CREATE_PAYMENT_REQUEST_JOKUL").Single().ToString(Formatting.None))
-        Assert.Equal("[""U1"",""INV-1""]", Calls("RSP_BF_UPDATE_PAYMENT_FACILITY_REQUEST").Single().ToString(Formatting.None))
+        Assert.Equal(pcLinkArgs, Calls(pcLinkProc).Single().ToString(Formatting.None))
         Dim laStored = Calls("RSP_PG_RESPOND_PAYMENT_REQUEST_JOKUL").Single()
         Assert.Equal({"U1", "REQ-1", lcUrl, loRtn("response")("payment")("token_id").ToString()}, {laStored(0), laStored(1), laStored(4), laStored(5)}.Select(Function(v) v.ToString()))
 
@@ -125,6 +127,17 @@ Public Class JokulJobsTests
     Public Sub Notify_with_a_wrong_signature_records_nothing()
         Notify(NOTIFY_BODY, "not-the-secret")
         Assert.Empty(Calls("RSP_PG_NOTIFY_PAYMENT_REQUEST_JOKUL"))
+    End Sub
+
+    <Fact>
+    Public Sub Notify_raises_when_the_payment_is_not_recorded()
+        ' R_Db makes its log table on connect; the trigger then fails the procedure's call, as a procedure raising an error does.
+        Using loConn = New R_BackEnd.R_Db().GetConnection()
+        End Using
+        loApp.Exec("CREATE TRIGGER T_NOTIFY_FAILS BEFORE INSERT ON R_SP_LOG WHEN NEW.CPROC_NAME = 'RSP_PG_NOTIFY_PAYMENT_REQUEST_JOKUL' " &
+                   "BEGIN SELECT RAISE(ABORT, 'Payment not recorded'); END")
+        Assert.Contains("Payment not recorded", Assert.Throws(Of R_Common.R_Exception)(Function() Notify(NOTIFY_BODY, SECRET)).Message)
+        Assert.Empty(Mails())
     End Sub
 
     <Fact>

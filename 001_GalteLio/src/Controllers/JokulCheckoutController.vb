@@ -43,7 +43,11 @@ Namespace Controllers
                 loFinalRtn.NotifyBody = loRtn
             Catch ex As Exception
                 loEx.Add(ex)
-                loJokulError = Newtonsoft.Json.JsonConvert.DeserializeObject(Of JokulStatusError)(loEx.ErrorList(0).ErrDescp.ToString())
+                Try
+                    loJokulError = Newtonsoft.Json.JsonConvert.DeserializeObject(Of JokulStatusError)(loEx.ErrorList(0).ErrDescp.ToString())
+                Catch loJsonEx As Newtonsoft.Json.JsonException
+                    loEx.ThrowExceptionIfErrors()
+                End Try
                 loFinalRtn.errorJokul = loJokulError
 
                 Return loFinalRtn
