@@ -1,9 +1,7 @@
-using Newtonsoft.Json;
 using R_AuthProviderCommon.DTOs;
 using R_AuthProviderCommon.Helpers;
 using R_AuthProviderCommon.Interfaces;
 using System;
-using System.Collections.Generic;
 using System.Linq;
 using System.Net.Http;
 using System.Threading;
