@@ -618,14 +618,14 @@ Public Class OrderingSystemCLS
                         loConn.Close()
 
                         If oStorageSetupDTO.CSTORAGE_TYPE = "0" Then
-                            leStorageType = R_StorageCommon.R_EStorageType.File
+                            leStorageType = R_StorageCommon.R_EStorageType.Database
                         ElseIf oStorageSetupDTO.CSTORAGE_TYPE = "1" Then
-                            leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                            leStorageType = R_StorageCommon.R_EStorageType.Cloud
 
                             If oStorageSetupDTO.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.Azure
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                             ElseIf oStorageSetupDTO.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.Google
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -788,14 +788,14 @@ Public Class OrderingSystemCLS
                             loConn.Close()
 
                             If oStorageSetupDTO.CSTORAGE_TYPE = "0" Then
-                                leStorageType = R_StorageCommon.R_EStorageType.File
+                                leStorageType = R_StorageCommon.R_EStorageType.Database
                             ElseIf oStorageSetupDTO.CSTORAGE_TYPE = "1" Then
-                                leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                                leStorageType = R_StorageCommon.R_EStorageType.Cloud
 
                                 If oStorageSetupDTO.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.Azure
+                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                                 ElseIf oStorageSetupDTO.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.Google
+                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                                 Else
                                     Throw New Exception("Storage Provider is empty")
                                 End If
@@ -1697,14 +1697,14 @@ Public Class OrderingSystemCLS
                             loConn.Close()
 
                             If oStorageSetupDTO.CSTORAGE_TYPE = "0" Then
-                                leStorageType = R_StorageCommon.R_EStorageType.File
+                                leStorageType = R_StorageCommon.R_EStorageType.Database
                             ElseIf oStorageSetupDTO.CSTORAGE_TYPE = "1" Then
-                                leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                                leStorageType = R_StorageCommon.R_EStorageType.Cloud
 
                                 If oStorageSetupDTO.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.Azure
+                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                                 ElseIf oStorageSetupDTO.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.Google
+                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                                 Else
                                     Throw New Exception("Storage Provider is empty")
                                 End If

@@ -400,16 +400,16 @@ Public Class PackageManagementCLS
                         If loStgSetupDto.CSTORAGE_TYPE = "0" Then 'database
                             leStorageType = R_StorageCommon.R_EStorageType.Database
                         ElseIf loStgSetupDto.CSTORAGE_TYPE = "1" Then 'cloud storage
-                            leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                            leStorageType = R_StorageCommon.R_EStorageType.Cloud
                             ' The provider id is lower-cased and trimmed before comparing, so "
                             ' Azure " or "GOOGLE" still match. Any other text throws, and so does
                             ' an id that is Nothing, because ToLower is called on it. Either way
                             ' the outer Catch records the error and the scope is left without
                             ' Complete.
                             If loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                             ElseIf loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -550,11 +550,11 @@ Public Class PackageManagementCLS
                         If loStgSetupDto.CSTORAGE_TYPE = "0" Then 'database
                             leStorageType = R_StorageCommon.R_EStorageType.Database
                         ElseIf loStgSetupDto.CSTORAGE_TYPE = "1" Then 'cloud storage
-                            leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                            leStorageType = R_StorageCommon.R_EStorageType.Cloud
                             If loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                             ElseIf loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -866,11 +866,11 @@ Public Class PackageManagementCLS
                             If loStgSetupDto.CSTORAGE_TYPE = "0" Then 'database
                                 leStorageType = R_StorageCommon.R_EStorageType.Database
                             ElseIf loStgSetupDto.CSTORAGE_TYPE = "1" Then 'cloud storage
-                                leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                                leStorageType = R_StorageCommon.R_EStorageType.Cloud
                                 If loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") Then
-                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureProvider
+                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                                 ElseIf loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") Then
-                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleProvider
+                                    leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                                 Else
                                     Throw New Exception("Storage Provider is empty")
                                 End If
@@ -1020,11 +1020,11 @@ Public Class PackageManagementCLS
                         If loStgSetupDto.CSTORAGE_TYPE = "0" Then 'database
                             leStorageType = R_StorageCommon.R_EStorageType.Database
                         ElseIf loStgSetupDto.CSTORAGE_TYPE = "1" Then 'cloud storage
-                            leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                            leStorageType = R_StorageCommon.R_EStorageType.Cloud
                             If loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                             ElseIf loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -1148,11 +1148,11 @@ Public Class PackageManagementCLS
                         If loStgSetupDto.CSTORAGE_TYPE = "0" Then 'database
                             leStorageType = R_StorageCommon.R_EStorageType.Database
                         ElseIf loStgSetupDto.CSTORAGE_TYPE = "1" Then 'cloud storage
-                            leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                            leStorageType = R_StorageCommon.R_EStorageType.Cloud
                             If loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                             ElseIf loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -1542,11 +1542,11 @@ Public Class PackageManagementCLS
                         If loStgSetupDto.CSTORAGE_TYPE = "0" Then 'database
                             leStorageType = R_StorageCommon.R_EStorageType.Database
                         ElseIf loStgSetupDto.CSTORAGE_TYPE = "1" Then 'cloud storage
-                            leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                            leStorageType = R_StorageCommon.R_EStorageType.Cloud
                             If loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                             ElseIf loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -1675,11 +1675,11 @@ Public Class PackageManagementCLS
                         If loStgSetupDto.CSTORAGE_TYPE = "0" Then 'database
                             leStorageType = R_StorageCommon.R_EStorageType.Database
                         ElseIf loStgSetupDto.CSTORAGE_TYPE = "1" Then 'cloud storage
-                            leStorageType = R_StorageCommon.R_EStorageType.CloudStorage
+                            leStorageType = R_StorageCommon.R_EStorageType.Cloud
                             If loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.AzureDrive
                             ElseIf loStgSetupDto.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") Then
-                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleProvider
+                                leStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If

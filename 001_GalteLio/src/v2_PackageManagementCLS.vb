@@ -516,14 +516,14 @@ Public Class v2_PackageManagementCLS
                         ' loProvider is assigned only on the cloud branch and otherwise keeps its
                         ' default value.
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
                                     Logger.Log.Error("Storage Provider is empty")
@@ -722,14 +722,14 @@ Public Class v2_PackageManagementCLS
                         Dim loStorageType As R_EStorageType
                         Dim loProvider As R_EProviderForCloudStorage
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 ' Any provider other than azure or google, after trimming and
                                 ' lower-casing, ends the scope here without Complete, so the
@@ -1120,14 +1120,14 @@ Public Class v2_PackageManagementCLS
                             Dim loStorageType As R_EStorageType
                             Dim loProvider As R_EProviderForCloudStorage
                             If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                                loStorageType = R_EStorageType._Database
+                                loStorageType = R_EStorageType.Database
                             ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                                loStorageType = R_EStorageType._Cloud
+                                loStorageType = R_EStorageType.Cloud
                                 '***********************************************************************
                                 If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                    loProvider = R_EProviderForCloudStorage._Azure
+                                    loProvider = R_EProviderForCloudStorage.AzureDrive
                                 ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                    loProvider = R_EProviderForCloudStorage._GCS
+                                    loProvider = R_EProviderForCloudStorage.GoogleDrive
                                 Else
                                     Throw New Exception("Storage Provider is empty")
                                 End If
@@ -1317,14 +1317,14 @@ Public Class v2_PackageManagementCLS
                         Dim loStorageType As R_EStorageType
                         Dim loProvider As R_EProviderForCloudStorage
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 ' Ending here skips Complete, so the completion recorded by the
                                 ' procedure is rolled back.
@@ -1487,14 +1487,14 @@ Public Class v2_PackageManagementCLS
                         Dim loStorageType As R_EStorageType
                         Dim loProvider As R_EProviderForCloudStorage
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -1965,14 +1965,14 @@ Public Class v2_PackageManagementCLS
                         Dim loStorageType As R_EStorageType
                         Dim loProvider As R_EProviderForCloudStorage
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -2141,14 +2141,14 @@ Public Class v2_PackageManagementCLS
                         Dim loStorageType As R_EStorageType
                         Dim loProvider As R_EProviderForCloudStorage
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -2706,14 +2706,14 @@ Public Class v2_PackageManagementCLS
                         Dim loStorageType As R_EStorageType
                         Dim loProvider As R_EProviderForCloudStorage
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -2876,14 +2876,14 @@ Public Class v2_PackageManagementCLS
                         Dim loStorageType As R_EStorageType
                         Dim loProvider As R_EProviderForCloudStorage
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If
@@ -3044,14 +3044,14 @@ Public Class v2_PackageManagementCLS
                         Dim loStorageType As R_EStorageType
                         Dim loProvider As R_EProviderForCloudStorage
                         If loParamSetvar.CSTORAGE_TYPE = "0" Then
-                            loStorageType = R_EStorageType._Database
+                            loStorageType = R_EStorageType.Database
                         ElseIf loParamSetvar.CSTORAGE_TYPE = "1" Then
-                            loStorageType = R_EStorageType._Cloud
+                            loStorageType = R_EStorageType.Cloud
                             '***********************************************************************
                             If loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("azure") Then
-                                loProvider = R_EProviderForCloudStorage._Azure
+                                loProvider = R_EProviderForCloudStorage.AzureDrive
                             ElseIf loParamSetvar.CSTORAGE_PROVIDER_ID.ToLower().Trim().Equals("google") Then
-                                loProvider = R_EProviderForCloudStorage._GCS
+                                loProvider = R_EProviderForCloudStorage.GoogleDrive
                             Else
                                 Throw New Exception("Storage Provider is empty")
                             End If

@@ -2,30 +2,17 @@
 ' Parameter and result classes of 002's R_StorageUtility (file storage in the database). Results are
 ' filled by R_Db.SqlExecObjectQuery by column name, so their property names are the column aliases
 ' R_StorageUtility selects (StorageId, FileName, FileExtension, Url, Data, CCOMPANY_ID ...).
-' The two enums carry every spelling the callers use, with equal values (the code was written against
-' several versions of this assembly): Database = File = _Database = 0, Cloud = CloudStorage = _Cloud = 1;
-' AzureDrive = AzureProvider = Azure = _Azure = 0, GoogleDrive = GoogleProvider = Google = _GCS = 1.
 
 Namespace R_StorageCommon
 
     Public Enum R_EStorageType
         Database = 0
-        File = 0
-        _Database = 0
         Cloud = 1
-        CloudStorage = 1
-        _Cloud = 1
     End Enum
 
     Public Enum R_EProviderForCloudStorage
         AzureDrive = 0
-        AzureProvider = 0
-        Azure = 0
-        _Azure = 0
         GoogleDrive = 1
-        GoogleProvider = 1
-        Google = 1
-        _GCS = 1
     End Enum
 
     ''' <summary>Business key of a stored file: company, data type and up to ten keys.</summary>
