@@ -569,7 +569,7 @@ Public Class R_StorageUtility
     End Function
     Private Shared Sub _SetSSL()
         ServicePointManager.Expect100Continue = True
-        ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType) Or CType(768, SecurityProtocolType)
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11
     End Sub
 
 End Class
