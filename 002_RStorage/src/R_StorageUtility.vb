@@ -562,8 +562,8 @@ Public Class R_StorageUtility
 
         _SetSSL()
 
-        Using lo_client As New WebClient
-            laData = lo_client.DownloadData(pcUrl)
+        Using loClient As New WebClient
+            laData = loClient.DownloadData(pcUrl)
         End Using
         Return laData
     End Function
