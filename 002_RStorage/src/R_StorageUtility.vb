@@ -562,14 +562,14 @@ Public Class R_StorageUtility
 
         _SetSSL()
 
-        Using lo_client As New WebClient
-            laData = lo_client.DownloadData(pcUrl)
+        Using loClient As New WebClient
+            laData = loClient.DownloadData(pcUrl)
         End Using
         Return laData
     End Function
     Private Shared Sub _SetSSL()
         ServicePointManager.Expect100Continue = True
-        ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType) Or CType(768, SecurityProtocolType)
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11
     End Sub
 
 End Class
