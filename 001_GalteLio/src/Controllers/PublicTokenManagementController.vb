@@ -38,16 +38,16 @@ Namespace Controllers
 
                 ' The application's parameters are shared by every request: the token is made on a copy.
                 Dim loAppTokenPar As R_Web.API.R_WebAPIUtility.R_TokenGeneratorParameter = HttpContext.Current.Application.Item(R_PublicTokenConstant.APPLICATION_TOKEN_PARAMETER_NAME)
-                Dim lotkenPar As New R_Web.API.R_WebAPIUtility.R_TokenGeneratorParameter With {.ExpiredMode = loAppTokenPar.ExpiredMode,
+                Dim loTokenGeneratorPar As New R_Web.API.R_WebAPIUtility.R_TokenGeneratorParameter With {.ExpiredMode = loAppTokenPar.ExpiredMode,
                     .ExpiredValue = loAppTokenPar.ExpiredValue, .ExpiredToleranceValueInMinutes = loAppTokenPar.ExpiredToleranceValueInMinutes}
-                With lotkenPar
+                With loTokenGeneratorPar
                     .SecretCode = R_PublicTokenConstant.PUBLIC_SECRET_CODE
                     .TokenAudience = R_PublicTokenConstant.PUBLIC_TOKEN_AUDIENCE
                     .TokenIssuer = R_PublicTokenConstant.PUBLIC_TOKEN_ISSUER
                     .CoId = loTokenResult.CCUSTOMER_ID  'param1
                     .UserId = loTokenResult.CAPPLICATION_ID   'param2
                     .UserRole = "3rdParty"
-                    lcToken = R_GenerateToken(lotkenPar)
+                    lcToken = R_GenerateToken(loTokenGeneratorPar)
                 End With
 
                 loResult.data = New R_PublicTokenResultData With {
