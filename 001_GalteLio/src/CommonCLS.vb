@@ -1168,9 +1168,7 @@ Public Class CommonCLS
 
         Try
 
-            Dim lcparam As getEformReportListDTO = poPar
-
-            With lcparam
+            With poPar
 
 
                 ' Seventeen positional arguments. The placeholder order must match the parameter
