@@ -75,9 +75,8 @@ Public Class JokulCLS
 
             loResult = CommonUtility.R_APIRequestObject(Of NotifyBodyDTO)(poCredentialPar.CJOKUL_API_URL, lcTargetPath, CommonUtility.E_APIMethod.Get, laHeaders, "", False, Nothing)
 
-            Dim lcresult As String = JsonConvert.SerializeObject(loResult)
             Logger.Log.Info("Response json Check Status")
-            Logger.Log.Debug(lcresult)
+            Logger.Log.Debug(JsonConvert.SerializeObject(loResult))
             Logger.Log.Info("CheckStatus Complete")
 
             Logger.Log.Info("CheckStatus Complete")
@@ -156,7 +155,6 @@ Public Class JokulCLS
 
         Dim laHeaders As List(Of R_NameValue)
 
-        Dim lcClientPrivateAPI As String
         Dim lcRequestTimeStamp As String
         Dim lcRequestId As String
         Dim lcComponentSignature As String
@@ -168,7 +166,6 @@ Public Class JokulCLS
         Dim loLineItems As Line_itemsPaymentDTO
         Dim lcJson As String
         Dim ShaResult As String
-        Dim cHeadersTring As String
 
         Try
             ' The database row comes first because its CREQUEST_ID becomes the Request-Id header
@@ -288,15 +285,12 @@ Public Class JokulCLS
                             .Value = lcSignature
                         })
 
-            lcClientPrivateAPI = poCredentialPar.CJOKUL_API_URL
-
             ' The full URL is built here and passed with an empty path below, the reverse of how
             ' JokulCheckStatus splits base URL and path.
-            lcTargetPath = lcClientPrivateAPI & poCredentialPar.CJOKUL_PAYMENT_PATH
+            lcTargetPath = poCredentialPar.CJOKUL_API_URL & poCredentialPar.CJOKUL_PAYMENT_PATH
 
-            cHeadersTring = JsonConvert.SerializeObject(laHeaders)
             Logger.Log.Info("loHeadersTRING")
-            Logger.Log.Debug(cHeadersTring)
+            Logger.Log.Debug(JsonConvert.SerializeObject(laHeaders))
 
             ' poParam is changed in place, so the caller sees the timestamp and signature that
             ' were actually sent.
@@ -318,8 +312,7 @@ Public Class JokulCLS
             Logger.Log.Info("errror checkout jokul")
             loEx.Add(ex)
             For Each loErr As R_Error In loEx.ErrorList
-                Dim errString As String = loErr.ErrDescp.ToString()
-                Logger.Log.Debug(errString)
+                Logger.Log.Debug(loErr.ErrDescp.ToString())
             Next
 
         End Try
@@ -734,8 +727,7 @@ Public Class JokulCLS
             Logger.Log.Info("errror Notify jokul")
             loEx.Add(ex)
             For Each loErr As R_Error In loEx.ErrorList
-                Dim errString As String = loErr.ErrDescp.ToString()
-                Logger.Log.Debug(errString)
+                Logger.Log.Debug(loErr.ErrDescp.ToString())
             Next
 
         End Try
