@@ -683,7 +683,7 @@ Public Class JokulCLS
     ''' Checks the notification signature and records the payment only if it matches. Errors are
     ''' logged and raised, and the function has no declared return type, so it returns Nothing.
     ''' </summary>
-    Public Function JokulNotify(CLOGIN_ID As String, poParam As NotifyBodyDTO, poHeader As NotifyHeaderDTO, dataJason As String, poCredentialPar As DOKU_CREDENTIAL_DTO)
+    Public Function JokulNotify(CLOGIN_ID As String, poParam As NotifyBodyDTO, poHeader As NotifyHeaderDTO, pcBody As String, poCredentialPar As DOKU_CREDENTIAL_DTO)
 
         Dim loEx As New R_Exception
 
@@ -697,12 +697,12 @@ Public Class JokulCLS
             Logger.Log.Info("NotifyBodyDTO")
             Logger.Log.Debug(JsonConvert.SerializeObject(poParam))
             Logger.Log.Info("dataJason")
-            Logger.Log.Debug(dataJason)
+            Logger.Log.Debug(pcBody)
 
             ' The digest is taken over the raw body text as received, not over a re-serialized
             ' poParam, because serializing again can produce different bytes than the ones the
             ' gateway signed.
-            ShaResult = Me.getSHA256Base64(dataJason)
+            ShaResult = Me.getSHA256Base64(pcBody)
 
             lcComponentSignature = "Client-Id:" + poHeader.Client_Id + vbLf +
                                            "Request-Id:" + poHeader.Request_Id + vbLf +
@@ -975,11 +975,11 @@ Public Class JokulCLS
     End Function
 
     ''' <summary>
-    ''' Looks up a public instance property by exact, case-sensitive name. objectt must not be
+    ''' Looks up a public instance property by exact, case-sensitive name. poObject must not be
     ''' Nothing.
     ''' </summary>
-    Public Function checkField(objectt As Object, fieldName As String) As Boolean
-        Return objectt.GetType().GetProperty(fieldName) IsNot Nothing
+    Public Function checkField(poObject As Object, fieldName As String) As Boolean
+        Return poObject.GetType().GetProperty(fieldName) IsNot Nothing
     End Function
 
     ''' <summary>
