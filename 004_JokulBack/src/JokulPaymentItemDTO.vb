@@ -1,5 +1,5 @@
 ' Sections of the gateway's JSON that JOKUL_PAYMENT_DTO.vb, JOKUL_PAYMENT_RESULT_DTO.vb,
-' JOKUL_STATUS_REQUEST_result_DTO.vb, JokulBack.vb and JokulError.vb refer to. Lower-case names are
+' JOKUL_STATUS_REQUEST_result_DTO.vb, PaymentAndNotifyDTO.vb and JokulError.vb refer to. Lower-case names are
 ' the JSON keys.
 
 ''' <summary>
