@@ -75,9 +75,8 @@ Public Class JokulCLS
 
             loResult = CommonUtility.R_APIRequestObject(Of NotifyBodyDTO)(poCredentialPar.CJOKUL_API_URL, lcTargetPath, CommonUtility.E_APIMethod.Get, laHeaders, "", False, Nothing)
 
-            Dim lcresult As String = JsonConvert.SerializeObject(loResult)
             Logger.Log.Info("Response json Check Status")
-            Logger.Log.Debug(lcresult)
+            Logger.Log.Debug(JsonConvert.SerializeObject(loResult))
             Logger.Log.Info("CheckStatus Complete")
 
             Logger.Log.Info("CheckStatus Complete")
@@ -156,7 +155,6 @@ Public Class JokulCLS
 
         Dim laHeaders As List(Of R_NameValue)
 
-        Dim lcClientPrivateAPI As String
         Dim lcRequestTimeStamp As String
         Dim lcRequestId As String
         Dim lcComponentSignature As String
@@ -168,7 +166,6 @@ Public Class JokulCLS
         Dim loLineItems As Line_itemsPaymentDTO
         Dim lcJson As String
         Dim ShaResult As String
-        Dim cHeadersTring As String
 
         Try
             ' The database row comes first because its CREQUEST_ID becomes the Request-Id header
@@ -288,15 +285,12 @@ Public Class JokulCLS
                             .Value = lcSignature
                         })
 
-            lcClientPrivateAPI = poCredentialPar.CJOKUL_API_URL
-
             ' The full URL is built here and passed with an empty path below, the reverse of how
             ' JokulCheckStatus splits base URL and path.
-            lcTargetPath = lcClientPrivateAPI & poCredentialPar.CJOKUL_PAYMENT_PATH
+            lcTargetPath = poCredentialPar.CJOKUL_API_URL & poCredentialPar.CJOKUL_PAYMENT_PATH
 
-            cHeadersTring = JsonConvert.SerializeObject(laHeaders)
             Logger.Log.Info("loHeadersTRING")
-            Logger.Log.Debug(cHeadersTring)
+            Logger.Log.Debug(JsonConvert.SerializeObject(laHeaders))
 
             ' poParam is changed in place, so the caller sees the timestamp and signature that
             ' were actually sent.
@@ -318,8 +312,7 @@ Public Class JokulCLS
             Logger.Log.Info("errror checkout jokul")
             loEx.Add(ex)
             For Each loErr As R_Error In loEx.ErrorList
-                Dim errString As String = loErr.ErrDescp.ToString()
-                Logger.Log.Debug(errString)
+                Logger.Log.Debug(loErr.ErrDescp.ToString())
             Next
 
         End Try
@@ -690,7 +683,7 @@ Public Class JokulCLS
     ''' Checks the notification signature and records the payment only if it matches. Errors are
     ''' logged and raised, and the function has no declared return type, so it returns Nothing.
     ''' </summary>
-    Public Function JokulNotify(CLOGIN_ID As String, poParam As NotifyBodyDTO, poHeader As NotifyHeaderDTO, dataJason As String, poCredentialPar As DOKU_CREDENTIAL_DTO)
+    Public Function JokulNotify(CLOGIN_ID As String, poParam As NotifyBodyDTO, poHeader As NotifyHeaderDTO, pcBody As String, poCredentialPar As DOKU_CREDENTIAL_DTO)
 
         Dim loEx As New R_Exception
 
@@ -704,12 +697,12 @@ Public Class JokulCLS
             Logger.Log.Info("NotifyBodyDTO")
             Logger.Log.Debug(JsonConvert.SerializeObject(poParam))
             Logger.Log.Info("dataJason")
-            Logger.Log.Debug(dataJason)
+            Logger.Log.Debug(pcBody)
 
             ' The digest is taken over the raw body text as received, not over a re-serialized
             ' poParam, because serializing again can produce different bytes than the ones the
             ' gateway signed.
-            ShaResult = Me.getSHA256Base64(dataJason)
+            ShaResult = Me.getSHA256Base64(pcBody)
 
             lcComponentSignature = "Client-Id:" + poHeader.Client_Id + vbLf +
                                            "Request-Id:" + poHeader.Request_Id + vbLf +
@@ -734,8 +727,7 @@ Public Class JokulCLS
             Logger.Log.Info("errror Notify jokul")
             loEx.Add(ex)
             For Each loErr As R_Error In loEx.ErrorList
-                Dim errString As String = loErr.ErrDescp.ToString()
-                Logger.Log.Debug(errString)
+                Logger.Log.Debug(loErr.ErrDescp.ToString())
             Next
 
         End Try
@@ -983,11 +975,11 @@ Public Class JokulCLS
     End Function
 
     ''' <summary>
-    ''' Looks up a public instance property by exact, case-sensitive name. objectt must not be
+    ''' Looks up a public instance property by exact, case-sensitive name. poObject must not be
     ''' Nothing.
     ''' </summary>
-    Public Function checkField(objectt As Object, fieldName As String) As Boolean
-        Return objectt.GetType().GetProperty(fieldName) IsNot Nothing
+    Public Function checkField(poObject As Object, fieldName As String) As Boolean
+        Return poObject.GetType().GetProperty(fieldName) IsNot Nothing
     End Function
 
     ''' <summary>
