@@ -1,31 +1,53 @@
-Imports System.ComponentModel.DataAnnotations
-
 ''' <summary>
-''' Fields match the unversioned result one for one, so both produce the same JSON.
+''' Each handover stage (central, tower, tenant) has its own time, by and note trio.
 ''' </summary>
-Partial Public Class getPriorityPackageInCTListResultDTO_V2
-    Public Property CTRANSACTION_STATUS As String
-    Public Property CTOWER_STORAGE_ID As String
-    Public Property CTOWER_NOTE As String
-    Public Property LMODIFY As Boolean
-    Public Property CACCEPTED_BY As String
-    Public Property CMODIFIED_BY As String
-    ''' <summary>
-    ''' Non-nullable Date: an unset value is sent as Date.MinValue rather than null.
-    ''' </summary>
-    Public Property DMODIFIED_DATE As Date
-    Public Property IROWN As Integer
-
-End Class
-
 Partial Public Class getPriorityPackageInCTListResultDTO
-    Public Property CTRANSACTION_STATUS As String
-    Public Property CTOWER_STORAGE_ID As String
-    Public Property CTOWER_NOTE As String
-    Public Property LMODIFY As Boolean
-    Public Property CACCEPTED_BY As String
-    Public Property CMODIFIED_BY As String
-    Public Property DMODIFIED_DATE As Date
-    Public Property IROWN As Integer
+
+    Public Property CCOMPANY_ID As String
+
+    Public Property CPROPERTY_ID As String
+
+    Public Property CREFERENCE_NO As String
+
+    Public Property CBUILDING_NAME As String
+
+    Public Property CUNIT_ID As String
+
+    Public Property CTENANT_ID As String
+
+    Public Property CRECEIVER_NAME As String
+
+    Public Property CPOSITION_NAME As String
+
+    Public Property CPACKAGE_CATEGORY_ID As String
+
+    Public Property CPACKAGE_CATEGORY_NAME As String
+
+    Public Property CUNIQUE_CODE As String
+
+    ''' <summary>
+    ''' Handover times are plain Strings, and nothing here checks or converts their date format.
+    ''' </summary>
+    Public Property CCENTRAL_DPT_TIME As String
+
+    Public Property CCENTRAL_DPT_BY As String
+
+    Public Property CCENTRAL_DPT_NOTE As String
+
+    Public Property CTOWER_DPT_TIME As String
+
+    Public Property CTOWER_DPT_BY As String
+
+    Public Property CTOWER_DPT_NOTE As String
+
+    Public Property CTENANT_DPT_TIME As String
+
+    Public Property CTENANT_DPT_BY As String
+
+    Public Property CTENANT_DPT_NOTE As String
+
+    Public Property CTRANSACTION_STATUS_CODE As String
+
+    Public Property CTRANSACTION_STATUS_NAME As String
 
 End Class
