@@ -14,7 +14,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPackageCategoriesList() As List(Of getPackageCategoriesListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPackageCategoriesListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -24,10 +24,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -36,7 +36,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getTenantPackageList(poPar As getTenantPackageListDTO) As List(Of getTenantPackageListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getTenantPackageListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -46,10 +46,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -58,7 +58,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getSystemParameter(poPar As getSystemParameterDTO) As getSystemParameterResultDTO
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New getSystemParameterResultDTO
             Dim loClass As New PackageManagementCLS
 
@@ -68,10 +68,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -80,7 +80,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getBuildingList(poPar As getBuildingListDTO) As List(Of getBuildingListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getBuildingListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -90,10 +90,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -102,7 +102,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getFloorList(poPar As getFloorListDTO) As List(Of getFloorListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getFloorListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -112,10 +112,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -124,7 +124,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getUnitList(poPar As getUnitListDTO) As List(Of getUnitListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getUnitListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -134,10 +134,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -146,7 +146,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub insertPackageIn(poPar As insertPackageInDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -155,10 +155,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -166,7 +166,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub proceedPackageIn(poPar As proceedPackageInDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -175,10 +175,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -186,7 +186,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub cancelPackageIn(poPar As cancelPackageInDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -195,10 +195,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -206,7 +206,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPriorityPackageInList(poPar As getPriorityPackageInListDTO) As List(Of getPriorityPackageInListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPriorityPackageInListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -216,10 +216,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -228,7 +228,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPackageInDetail(poPar As getPackageInDetailDTO) As getPackageInDetailResultDTO
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New getPackageInDetailResultDTO
             Dim loClass As New PackageManagementCLS
 
@@ -238,10 +238,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -250,7 +250,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub modifyPackageIn(poPar As modifyPackageInDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -259,10 +259,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -270,7 +270,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub completeFromCentralPackageIn(poPar As completeFromCentralPackageInDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -279,10 +279,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -290,7 +290,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub completeFromTowerPackageIn(poPar As completeFromCentralPackageInDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -299,10 +299,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -310,7 +310,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getValidatePackageIn(poPar As getValidatePackageInDTO) As getValidatePackageInResultDTO
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New getValidatePackageInResultDTO
             Dim loClass As New PackageManagementCLS
 
@@ -320,10 +320,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -332,7 +332,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getValidateDetailPackageIn(poPar As getValidateDetailPackageInDTO) As getValidateDetailPackageInResultDTO
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New getValidateDetailPackageInResultDTO
             Dim loClass As New PackageManagementCLS
 
@@ -342,10 +342,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -354,7 +354,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPriorityPackageInTNList(poPar As getPriorityPackageInTNListDTO) As List(Of getPriorityPackageInTNListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPriorityPackageInTNListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -364,10 +364,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -376,7 +376,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPriorityPackageInTWList(poPar As getPriorityPackageInTWListDTO) As List(Of getPriorityPackageInTWListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPriorityPackageInTWListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -386,10 +386,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -398,7 +398,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPriorityPackageInCTList(poPar As getPriorityPackageInCTListDTO) As List(Of getPriorityPackageInCTListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPriorityPackageInCTListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -408,10 +408,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -420,7 +420,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub insertPackageOut(poPar As insertPackageOutDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -429,10 +429,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -440,7 +440,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub proceedPackageOut(poPar As proceedPackageOutDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -449,10 +449,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -460,7 +460,7 @@ Namespace Controllers
         <HttpPost>
         Public Sub cancelPackageOut(poPar As cancelPackageOutDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loClass As New PackageManagementCLS
 
             Try
@@ -469,10 +469,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
 
         End Sub
 
@@ -480,7 +480,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPriorityPackageOutList(poPar As getPriorityPackageOutListDTO) As List(Of getPriorityPackageOutListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPriorityPackageOutListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -490,10 +490,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -502,7 +502,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPackageOutDetail(poPar As getPackageOutDetailDTO) As getPackageOutDetailResultDTO
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New getPackageOutDetailResultDTO
             Dim loClass As New PackageManagementCLS
 
@@ -512,10 +512,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -524,7 +524,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPriorityPackageOutEXList(poPar As getPriorityPackageOutEXListDTO) As List(Of getPriorityPackageOutEXListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPriorityPackageOutEXListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -534,10 +534,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -546,7 +546,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPriorityPackageOutTWList(poPar As getPriorityPackageOutTWListDTO) As List(Of getPriorityPackageOutTWListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPriorityPackageOutTWListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -556,10 +556,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
@@ -568,7 +568,7 @@ Namespace Controllers
         <HttpPost>
         Public Function getPriorityPackageOutCTList(poPar As getPriorityPackageOutCTListDTO) As List(Of getPriorityPackageOutCTListResultDTO)
 
-            Dim lcRtn As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loRtn As New List(Of getPriorityPackageOutCTListResultDTO)
             Dim loClass As New PackageManagementCLS
 
@@ -578,10 +578,10 @@ Namespace Controllers
                 End If
 
             Catch ex As Exception
-                lcRtn.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcRtn.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loRtn
 
         End Function
