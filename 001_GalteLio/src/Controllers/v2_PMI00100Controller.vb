@@ -11,109 +11,109 @@ Namespace Controllers
         <HttpPost()>
         Public Function getPackageCategoriesList() As List(Of getPackageCategoriesListResultDTO)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPackageCategoriesListResultDTO)
+            Dim loRtn As New List(Of getPackageCategoriesListResultDTO)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPackageCategoriesList()
+                    loRtn = loCls.getPackageCategoriesList()
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getTenantPackageList")>
         <HttpPost()>
         Public Function getTenantPackageList(poPar As getTenantPackageListDTO) As List(Of getTenantPackageListResultDTO)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getTenantPackageListResultDTO)
+            Dim loRtn As New List(Of getTenantPackageListResultDTO)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getTenantPackageList(poPar)
+                    loRtn = loCls.getTenantPackageList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getSystemParameter")>
         <HttpPost()>
         Public Function getSystemParameter(poPar As getSystemParameterDTO) As getSystemParameterResultDTO
             Dim loEx As New R_Exception
-            Dim lcRtn As New getSystemParameterResultDTO
+            Dim loRtn As New getSystemParameterResultDTO
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getSystemParameter(poPar)
+                    loRtn = loCls.getSystemParameter(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getBuildingList")>
         <HttpPost()>
         Public Function getBuildingList(poPar As getBuildingListDTO) As List(Of getBuildingListResultDTO)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getBuildingListResultDTO)
+            Dim loRtn As New List(Of getBuildingListResultDTO)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getBuildingList(poPar)
+                    loRtn = loCls.getBuildingList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getFloorList")>
         <HttpPost()>
         Public Function getFloorList(poPar As getFloorListDTO) As List(Of getFloorListResultDTO)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getFloorListResultDTO)
+            Dim loRtn As New List(Of getFloorListResultDTO)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getFloorList(poPar)
+                    loRtn = loCls.getFloorList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getUnitList")>
         <HttpPost()>
         Public Function getUnitList(poPar As getUnitListDTO) As List(Of getUnitListResultDTO)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getUnitListResultDTO)
+            Dim loRtn As New List(Of getUnitListResultDTO)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getUnitList(poPar)
+                    loRtn = loCls.getUnitList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("insertPackageIn")>
         <HttpPost()>
@@ -187,37 +187,37 @@ Namespace Controllers
         <HttpPost()>
         Public Function getPriorityPackageInList(poPar As getPriorityPackageInListDTO) As List(Of getPriorityPackageInListResultDTO)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPriorityPackageInListResultDTO)
+            Dim loRtn As New List(Of getPriorityPackageInListResultDTO)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPriorityPackageInList(poPar)
+                    loRtn = loCls.getPriorityPackageInList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getPackageInDetail")>
         <HttpPost()>
         Public Function getPackageInDetail(poPar As getPackageInDetailDTO) As getPackageInDetailResultDTO_V2
             Dim loEx As New R_Exception
-            Dim lcRtn As New getPackageInDetailResultDTO_V2
+            Dim loRtn As New getPackageInDetailResultDTO_V2
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPackageInDetail(poPar)
+                    loRtn = loCls.getPackageInDetail(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("modifyPackageIn")>
         <HttpPost()>
@@ -269,91 +269,91 @@ Namespace Controllers
         <HttpPost()>
         Public Function getValidatePackageIn(poPar As getValidatePackageInDTO) As getValidatePackageInResultDTO
             Dim loEx As New R_Exception
-            Dim lcRtn As New getValidatePackageInResultDTO
+            Dim loRtn As New getValidatePackageInResultDTO
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getValidatePackageIn(poPar)
+                    loRtn = loCls.getValidatePackageIn(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getValidateDetailPackageIn")>
         <HttpPost()>
         Public Function getValidateDetailPackageIn(poPar As getValidateDetailPackageInDTO) As getValidateDetailPackageInResultDTO
             Dim loEx As New R_Exception
-            Dim lcRtn As New getValidateDetailPackageInResultDTO
+            Dim loRtn As New getValidateDetailPackageInResultDTO
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getValidateDetailPackageIn(poPar)
+                    loRtn = loCls.getValidateDetailPackageIn(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getPriorityPackageInTNList")>
         <HttpPost()>
         Public Function getPriorityPackageInTNList(poPar As getPriorityPackageInTNListDTO_V2) As List(Of getPriorityPackageInTNListResultDTO_V2)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPriorityPackageInTNListResultDTO_V2)
+            Dim loRtn As New List(Of getPriorityPackageInTNListResultDTO_V2)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPriorityPackageInTNList(poPar)
+                    loRtn = loCls.getPriorityPackageInTNList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getPriorityPackageInTWList")>
         <HttpPost()>
         Public Function getPriorityPackageInTWList(poPar As getPriorityPackageInTWListDTO_V2) As List(Of getPriorityPackageInTWListResultDTO_V2)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPriorityPackageInTWListResultDTO_V2)
+            Dim loRtn As New List(Of getPriorityPackageInTWListResultDTO_V2)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPriorityPackageInTWList(poPar)
+                    loRtn = loCls.getPriorityPackageInTWList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getPriorityPackageInCTList")>
         <HttpPost()>
         Public Function getPriorityPackageInCTList(poPar As getPriorityPackageInCTListDTO_V2) As List(Of getPriorityPackageInCTListResultDTO_V2)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPriorityPackageInCTListResultDTO_V2)
+            Dim loRtn As New List(Of getPriorityPackageInCTListResultDTO_V2)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPriorityPackageInCTList(poPar)
+                    loRtn = loCls.getPriorityPackageInCTList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("completePackageOutFromTower")>
         <HttpPost()>
@@ -452,91 +452,91 @@ Namespace Controllers
         <HttpPost()>
         Public Function getPriorityPackageOutList(poPar As getPriorityPackageOutListDTO) As List(Of getPriorityPackageOutListResultDTO)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPriorityPackageOutListResultDTO)
+            Dim loRtn As New List(Of getPriorityPackageOutListResultDTO)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPriorityPackageOutList(poPar)
+                    loRtn = loCls.getPriorityPackageOutList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getPackageOutDetail")>
         <HttpPost()>
         Public Function getPackageOutDetail(poPar As getPackageOutDetailDTO) As getPackageOutDetailResultDTO_V2
             Dim loEx As New R_Exception
-            Dim lcRtn As New getPackageOutDetailResultDTO_V2
+            Dim loRtn As New getPackageOutDetailResultDTO_V2
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPackageOutDetail(poPar)
+                    loRtn = loCls.getPackageOutDetail(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getPriorityPackageOutEXList")>
         <HttpPost()>
         Public Function getPriorityPackageOutEXList(poPar As getPriorityPackageOutEXListDTO_V2) As List(Of getPriorityPackageOutEXListResultDTO_V2)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPriorityPackageOutEXListResultDTO_V2)
+            Dim loRtn As New List(Of getPriorityPackageOutEXListResultDTO_V2)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPriorityPackageOutEXList(poPar)
+                    loRtn = loCls.getPriorityPackageOutEXList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getPriorityPackageOutTWList")>
         <HttpPost()>
         Public Function getPriorityPackageOutTWList(poPar As getPriorityPackageOutTWListDTO_V2) As List(Of getPriorityPackageOutTWListResultDTO_V2)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPriorityPackageOutTWListResultDTO_V2)
+            Dim loRtn As New List(Of getPriorityPackageOutTWListResultDTO_V2)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPriorityPackageOutTWList(poPar)
+                    loRtn = loCls.getPriorityPackageOutTWList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
         <Route("getPriorityPackageOutCTList")>
         <HttpPost()>
         Public Function getPriorityPackageOutCTList(poPar As getPriorityPackageOutCTListDTO_V2) As List(Of getPriorityPackageOutCTListResultDTO_V2)
             Dim loEx As New R_Exception
-            Dim lcRtn As New List(Of getPriorityPackageOutCTListResultDTO_V2)
+            Dim loRtn As New List(Of getPriorityPackageOutCTListResultDTO_V2)
             Dim loCls As New v2_PackageManagementCLS
 
             Try
                 If TokenValidate() Then
-                    lcRtn = loCls.getPriorityPackageOutCTList(poPar)
+                    loRtn = loCls.getPriorityPackageOutCTList(poPar)
                 End If
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
 
             loEx.ThrowExceptionIfErrors()
-            Return lcRtn
+            Return loRtn
         End Function
     End Class
 End Namespace
