@@ -430,7 +430,7 @@ Public Class v2_PackageManagementCLS
             ' the parcel row. Errors caught by the inner Try blocks are only added to loEx: later
             ' steps still run and Complete is still reached, and those errors are thrown only
             ' after the scope is disposed.
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -605,7 +605,7 @@ Public Class v2_PackageManagementCLS
                 ' Reached only when no error was collected. Collected errors are thrown only
                 ' after the Using and Finally have finished.
                 If loEx.Haserror Then Exit Try
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -653,7 +653,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -794,7 +794,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -837,7 +837,7 @@ Public Class v2_PackageManagementCLS
         Dim llParam As Boolean
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
 
@@ -869,7 +869,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1057,7 +1057,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
 
                 Dim loParamSetvar = New StorageSetupDTO
@@ -1215,7 +1215,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1259,7 +1259,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -1385,7 +1385,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1429,7 +1429,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -1553,7 +1553,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1908,7 +1908,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -2037,7 +2037,7 @@ Public Class v2_PackageManagementCLS
                     Logger.Log.Debug(lcQuery)
                 End If
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2082,7 +2082,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -2208,7 +2208,7 @@ Public Class v2_PackageManagementCLS
                 If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
                     Logger.Log.Debug(lcQuery)
                 End If
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2251,7 +2251,7 @@ Public Class v2_PackageManagementCLS
         Dim llParam As Boolean
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
 
@@ -2288,7 +2288,7 @@ Public Class v2_PackageManagementCLS
                 ' Collected before Complete. Errors gathered here are thrown only after the scope
                 ' ends.
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2648,7 +2648,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -2774,7 +2774,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2819,7 +2819,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -2943,7 +2943,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2987,7 +2987,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -3111,7 +3111,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
