@@ -487,12 +487,12 @@ Public Class v2_PackageManagementCLS
                 ' to ''.
                 If poPar.OPHOTO IsNot Nothing Then
 
-                    Dim lcConst As String = ""
+                    Dim lcCompanyId As String = ""
                     ' Same AppSettings key as VAR_CCOMPANY_ID, read again.
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
 
                     If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
                         Logger.Log.Debug(lcQuery)
@@ -701,11 +701,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
 
 
                     ' This lookup runs outside an inner Try. A failure goes straight to the outer
@@ -1301,11 +1301,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -1471,11 +1471,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -1950,11 +1950,11 @@ Public Class v2_PackageManagementCLS
                 End If
 
                 If poPar.OPHOTO IsNot Nothing Then
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -2125,11 +2125,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -2690,11 +2690,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -2860,11 +2860,11 @@ Public Class v2_PackageManagementCLS
 
                 If poPar.OPHOTO IsNot Nothing Then
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -3028,11 +3028,11 @@ Public Class v2_PackageManagementCLS
 
                 If poPar.OPHOTO IsNot Nothing Then
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
