@@ -430,7 +430,7 @@ Public Class v2_PackageManagementCLS
             ' the parcel row. Errors caught by the inner Try blocks are only added to loEx: later
             ' steps still run and Complete is still reached, and those errors are thrown only
             ' after the scope is disposed.
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -487,12 +487,12 @@ Public Class v2_PackageManagementCLS
                 ' to ''.
                 If poPar.OPHOTO IsNot Nothing Then
 
-                    Dim lcConst As String = ""
+                    Dim lcCompanyId As String = ""
                     ' Same AppSettings key as VAR_CCOMPANY_ID, read again.
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
 
                     If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
                         Logger.Log.Debug(lcQuery)
@@ -605,7 +605,7 @@ Public Class v2_PackageManagementCLS
                 ' Reached only when no error was collected. Collected errors are thrown only
                 ' after the Using and Finally have finished.
                 If loEx.Haserror Then Exit Try
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -653,7 +653,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -701,11 +701,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
 
 
                     ' This lookup runs outside an inner Try. A failure goes straight to the outer
@@ -794,7 +794,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -837,7 +837,7 @@ Public Class v2_PackageManagementCLS
         Dim llParam As Boolean
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
 
@@ -869,7 +869,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1057,7 +1057,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
 
                 Dim loParamSetvar = New StorageSetupDTO
@@ -1215,7 +1215,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1259,7 +1259,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -1301,11 +1301,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -1385,7 +1385,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1429,7 +1429,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -1471,11 +1471,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -1553,7 +1553,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -1908,7 +1908,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -1950,11 +1950,11 @@ Public Class v2_PackageManagementCLS
                 End If
 
                 If poPar.OPHOTO IsNot Nothing Then
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -2037,7 +2037,7 @@ Public Class v2_PackageManagementCLS
                     Logger.Log.Debug(lcQuery)
                 End If
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2082,7 +2082,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -2125,11 +2125,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -2208,7 +2208,7 @@ Public Class v2_PackageManagementCLS
                 If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
                     Logger.Log.Debug(lcQuery)
                 End If
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2251,7 +2251,7 @@ Public Class v2_PackageManagementCLS
         Dim llParam As Boolean
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
 
@@ -2288,7 +2288,7 @@ Public Class v2_PackageManagementCLS
                 ' Collected before Complete. Errors gathered here are thrown only after the scope
                 ' ends.
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2648,7 +2648,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -2690,11 +2690,11 @@ Public Class v2_PackageManagementCLS
                 If poPar.OPHOTO IsNot Nothing Then
 
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -2774,7 +2774,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2819,7 +2819,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -2860,11 +2860,11 @@ Public Class v2_PackageManagementCLS
 
                 If poPar.OPHOTO IsNot Nothing Then
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -2943,7 +2943,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
@@ -2987,7 +2987,7 @@ Public Class v2_PackageManagementCLS
         Dim lcStorageID As String = ""
 
         Try
-            Using loRet As New TransactionScope(TransactionScopeOption.Required)
+            Using loSc As New TransactionScope(TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
                 Dim loParamSetvar = New StorageSetupDTO
@@ -3028,11 +3028,11 @@ Public Class v2_PackageManagementCLS
 
                 If poPar.OPHOTO IsNot Nothing Then
 
-                    Dim lcConst As String = ""
-                    lcConst = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
+                    Dim lcCompanyId As String = ""
+                    lcCompanyId = ConfigurationManager.AppSettings("CCOMPANY_ID").ToString
 
                     '****************************Add Parameter******************************
-                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcConst & "' ")
+                    lcQuery = String.Format("Select CSTORAGE_TYPE, CSTORAGE_PROVIDER_ID from STORAGE_DATA_SETUP where CCOMPANY_ID = " & "'" & lcCompanyId & "' ")
                     loParamSetvar = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lcQuery, loConn, False).FirstOrDefault
 
                     'storage
@@ -3111,7 +3111,7 @@ Public Class v2_PackageManagementCLS
                 End If
 
 
-                loRet.Complete()
+                loSc.Complete()
             End Using
         Catch ex As Exception
             If System.Configuration.ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
