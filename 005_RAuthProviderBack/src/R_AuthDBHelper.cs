@@ -24,14 +24,14 @@ namespace R_AuthProviderBack
                     loCmd.CommandType = CommandType.Text;
 
                     //Add Parameter
-                    var loParameterEmp = loCmd.CreateParameter();
-                    loParameterEmp.ParameterName = $"@CCLIENT_ID";
-                    loParameterEmp.Value = pcClientId;
+                    var loParameterClientId = loCmd.CreateParameter();
+                    loParameterClientId.ParameterName = $"@CCLIENT_ID";
+                    loParameterClientId.Value = pcClientId;
                     // Size -1 leaves the string parameter unbounded, so a long id is not cut
                     // short.
-                    loParameterEmp.Size = -1;
-                    loParameterEmp.DbType = DbType.String;
-                    loCmd.Parameters.Add(loParameterEmp);
+                    loParameterClientId.Size = -1;
+                    loParameterClientId.DbType = DbType.String;
+                    loCmd.Parameters.Add(loParameterClientId);
 
                     // Passing true makes the helper close and dispose the caller's connection
                     // after the read, so the same connection object cannot be reused afterwards.
@@ -61,20 +61,20 @@ namespace R_AuthProviderBack
                     loCmd.CommandType = CommandType.Text;
 
                     //Add Parameter
-                    var loParameterEmp = loCmd.CreateParameter();
-                    loParameterEmp.ParameterName = $"@CCOMPANY_ID";
-                    loParameterEmp.Value = pcCompanyId;
-                    loParameterEmp.Size = -1;
-                    loParameterEmp.DbType = DbType.String;
-                    loCmd.Parameters.Add(loParameterEmp);
+                    var loParameterCompanyId = loCmd.CreateParameter();
+                    loParameterCompanyId.ParameterName = $"@CCOMPANY_ID";
+                    loParameterCompanyId.Value = pcCompanyId;
+                    loParameterCompanyId.Size = -1;
+                    loParameterCompanyId.DbType = DbType.String;
+                    loCmd.Parameters.Add(loParameterCompanyId);
 
                     //Add Parameter
-                    var loParameterEmp2 = loCmd.CreateParameter();
-                    loParameterEmp2.ParameterName = $"@CPLATFORM_TYPE";
-                    loParameterEmp2.Value = pcPlatformType;
-                    loParameterEmp2.Size = -1;
-                    loParameterEmp2.DbType = DbType.String;
-                    loCmd.Parameters.Add(loParameterEmp2);
+                    var loParameterPlatformType = loCmd.CreateParameter();
+                    loParameterPlatformType.ParameterName = $"@CPLATFORM_TYPE";
+                    loParameterPlatformType.Value = pcPlatformType;
+                    loParameterPlatformType.Size = -1;
+                    loParameterPlatformType.DbType = DbType.String;
+                    loCmd.Parameters.Add(loParameterPlatformType);
 
                     loResult = R_ConvertTo<R_CompanyPlatformDTO>(SqlExecQuery(poDbConnection, loCmd, true)).FirstOrDefault();
                 }
@@ -102,12 +102,12 @@ namespace R_AuthProviderBack
                     loCmd.CommandType = CommandType.Text;
 
                     //Add Parameter
-                    var loParameterEmp = loCmd.CreateParameter();
-                    loParameterEmp.ParameterName = $"@CPLATFORM_ID";
-                    loParameterEmp.Value = pcPlatformId;
-                    loParameterEmp.Size = -1;
-                    loParameterEmp.DbType = DbType.String;
-                    loCmd.Parameters.Add(loParameterEmp);
+                    var loParameterPlatformId = loCmd.CreateParameter();
+                    loParameterPlatformId.ParameterName = $"@CPLATFORM_ID";
+                    loParameterPlatformId.Value = pcPlatformId;
+                    loParameterPlatformId.Size = -1;
+                    loParameterPlatformId.DbType = DbType.String;
+                    loCmd.Parameters.Add(loParameterPlatformId);
 
                     loResult = R_ConvertTo<R_PlatformDTO>(SqlExecQuery(poDbConnection, loCmd, true)).FirstOrDefault();
                 }
@@ -131,12 +131,12 @@ namespace R_AuthProviderBack
                     loCmd.CommandType = CommandType.Text;
 
                     //Add Parameter
-                    var loParameterEmp = loCmd.CreateParameter();
-                    loParameterEmp.ParameterName = $"@CPLATFORM_TYPE";
-                    loParameterEmp.Value = pcPlatformType;
-                    loParameterEmp.Size = -1;
-                    loParameterEmp.DbType = DbType.String;
-                    loCmd.Parameters.Add(loParameterEmp);
+                    var loParameterPlatformType = loCmd.CreateParameter();
+                    loParameterPlatformType.ParameterName = $"@CPLATFORM_TYPE";
+                    loParameterPlatformType.Value = pcPlatformType;
+                    loParameterPlatformType.Size = -1;
+                    loParameterPlatformType.DbType = DbType.String;
+                    loCmd.Parameters.Add(loParameterPlatformType);
 
                     loResult = R_ConvertTo<R_PlatformTypeDTO>(SqlExecQuery(poDbConnection, loCmd, true)).FirstOrDefault();
                 }
