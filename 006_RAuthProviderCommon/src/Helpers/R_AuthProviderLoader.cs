@@ -14,10 +14,10 @@ namespace R_AuthProviderCommon.Helpers
         /// </summary>
         /// <param name="poAssembly">The assembly to create an instance from.</param>
         /// <param name="poConfig">The configuration for the authentication provider.</param>
-        /// <param name="pcHttpClient">The HttpClient for making requests.</param>
+        /// <param name="poHttpClient">The HttpClient for making requests.</param>
         /// <returns> An instance of the authentication provider. </returns>
         /// <exception cref="InvalidOperationException"> Thrown when no implementation of the interface is found or when the instance cannot be created. </exception>
-        public static R_IAuthProvider InstantiateAuthProvider(Assembly poAssembly, R_AuthProviderConfig poConfig, HttpClient pcHttpClient)
+        public static R_IAuthProvider InstantiateAuthProvider(Assembly poAssembly, R_AuthProviderConfig poConfig, HttpClient poHttpClient)
         {
             try
             {
@@ -32,7 +32,7 @@ namespace R_AuthProviderCommon.Helpers
                 }
 
                 // Create an instance of the found implementation
-                var instance = Activator.CreateInstance(implementationType, poConfig, pcHttpClient);
+                var instance = Activator.CreateInstance(implementationType, poConfig, poHttpClient);
                 if (instance == null || !(instance is R_IAuthProvider))
                 {
                     throw new InvalidOperationException($"Failed to create an instance of {implementationType.FullName}.");
@@ -46,10 +46,10 @@ namespace R_AuthProviderCommon.Helpers
             }
         }
 
-        public static R_IAuthProvider LoadAndInstantiateAuthProvider(string pcDllName, R_AuthProviderConfig poConfig, HttpClient pcHttpClient)
+        public static R_IAuthProvider LoadAndInstantiateAuthProvider(string pcDllName, R_AuthProviderConfig poConfig, HttpClient poHttpClient)
         {
             var loAssembly = LoadAuthProvider(pcDllName);
-            return InstantiateAuthProvider(loAssembly, poConfig, pcHttpClient);
+            return InstantiateAuthProvider(loAssembly, poConfig, poHttpClient);
         }
     }
 }
