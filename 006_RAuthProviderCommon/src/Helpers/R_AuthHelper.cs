@@ -152,9 +152,9 @@ namespace R_AuthProviderCommon.Helpers
 
             long liGenerateTime = new DateTimeOffset(DateTime.UtcNow).ToUniversalTime().ToUnixTimeSeconds();
             long liExpireTime = new DateTimeOffset(DateTime.UtcNow.AddMinutes(DEFAULT_EXPIRY_TIMES_IN_MINUTES.Value)).ToUniversalTime().ToUnixTimeSeconds();
-            int lcExpireTimeInSeconds = DEFAULT_EXPIRY_TIMES_IN_MINUTES.Value * 60;
+            int liExpireTimeInSeconds = DEFAULT_EXPIRY_TIMES_IN_MINUTES.Value * 60;
 
-            var lbTokenDescriptor = new Dictionary<string, object>
+            var loTokenDescriptor = new Dictionary<string, object>
             {
                 { "iss", DEFAULT_ISSUER },
                 { "aud", DEFAULT_AUDIENCE },
@@ -166,16 +166,16 @@ namespace R_AuthProviderCommon.Helpers
             {
                 foreach (var claim in poAdditionalClaims)
                 {
-                    lbTokenDescriptor.Add(claim.Key, claim.Value);
+                    loTokenDescriptor.Add(claim.Key, claim.Value);
                 }
             }
-            var lcPayloadJson = JsonConvert.SerializeObject(lbTokenDescriptor).Trim();
-            var lsSigningCredentials = new SigningCredentials(GetSymmetricSecurityKey(pcSecretKey), "HS256");
+            var lcPayloadJson = JsonConvert.SerializeObject(loTokenDescriptor).Trim();
+            var loSigningCredentials = new SigningCredentials(GetSymmetricSecurityKey(pcSecretKey), "HS256");
 
             return new R_AuthTokenDTO()
             {
-                access_token = _tokenHandler.CreateToken(lcPayloadJson, lsSigningCredentials),
-                expires_in = lcExpireTimeInSeconds,
+                access_token = _tokenHandler.CreateToken(lcPayloadJson, loSigningCredentials),
+                expires_in = liExpireTimeInSeconds,
                 token_type = DEFAULT_TOKEN_TYPE
             };
         }
