@@ -234,9 +234,7 @@ namespace R_AuthProviderCommon.Helpers
                 throw new InvalidOperationException("Audience is not set.");
             }
 
-            string jwtSecretKey = pcSecretKey;
-
-            return await R_VerifyJWT(pcToken, null, jwtSecretKey);
+            return await R_VerifyJWT(pcToken, null, pcSecretKey);
         }
 
         /// <summary>
