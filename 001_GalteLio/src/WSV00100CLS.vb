@@ -91,7 +91,7 @@ Public Class WSV00100CLS
         Dim loRes As New RSP_BF_MAINTAIN_BOOKING_FACILITYResources.Resources_Dummy_Class
 
         Try
-            Using loCSrpcope As New Transactions.TransactionScope(Transactions.TransactionScopeOption.Required, New TimeSpan(0, 10, 0))
+            Using loTransactionScope As New Transactions.TransactionScope(Transactions.TransactionScopeOption.Required, New TimeSpan(0, 10, 0))
 
                 loConn = loDb.GetConnection("")
 
@@ -139,7 +139,7 @@ Public Class WSV00100CLS
                     loEx.ThrowExceptionIfErrors()
                 Else
 
-                    loCSrpcope.Complete()
+                    loTransactionScope.Complete()
                 End If
             End Using
         Catch ex As Exception
@@ -372,7 +372,7 @@ Public Class WSV00100CLS
         Dim loRes As New RSP_BF_RESCHEDULE_BOOKING_FACILITYResources.Resources_Dummy_Class
 
         Try
-            Using loCSrpcope As New Transactions.TransactionScope(Transactions.TransactionScopeOption.Required)
+            Using loTransactionScope As New Transactions.TransactionScope(Transactions.TransactionScopeOption.Required)
 
                 R_ExternalException.R_SP_Init_Exception(loConn)
 
@@ -404,7 +404,7 @@ Public Class WSV00100CLS
                 loEx.Add(R_ExternalException.R_SP_Get_Exception(loConn))
 
                 If loEx.Haserror Then Exit Try
-                loCSrpcope.Complete()
+                loTransactionScope.Complete()
             End Using
         Catch ex As Exception
             If ConfigurationManager.AppSettings("USE_LOG").ToString() = "1" Then
