@@ -1221,7 +1221,7 @@ Public Class OrderingSystemCLS
         Dim loQueryResult As DataSet
 
         loDb = New R_Db()
-        Dim DTO As New storageAndPhotoOrderDTO
+        Dim loOrderPhoto As New storageAndPhotoOrderDTO
 
         Dim lobyte As Byte() = Nothing
 
@@ -1245,7 +1245,7 @@ Public Class OrderingSystemCLS
 
             lcQuery = String.Format("EXEC RSP_OS_GET_ORDER_DETAIL_PHOTO '{0}','{1}','{2}','{3}','{4}'", VAR_CCOMPANY_ID, SqlText(poPar.CPROPERTY_ID), SqlText(poPar.CVENDOR_ID), SqlText(poPar.CTENANT_ID), SqlText(poPar.CREFERENCE_NO))
             Try
-                DTO = loDb.SqlExecObjectQuery(Of storageAndPhotoOrderDTO)(lcQuery, loConn, False).FirstOrDefault()
+                loOrderPhoto = loDb.SqlExecObjectQuery(Of storageAndPhotoOrderDTO)(lcQuery, loConn, False).FirstOrDefault()
 
             Catch ex As Exception
                 loEx.Add(ex)
@@ -1255,12 +1255,12 @@ Public Class OrderingSystemCLS
                 Logger.Log.Debug(lcQuery)
             End If
 
-            If DTO IsNot Nothing Then
-                If Not String.IsNullOrWhiteSpace(DTO.CSTORAGE_ID) Then
+            If loOrderPhoto IsNot Nothing Then
+                If Not String.IsNullOrWhiteSpace(loOrderPhoto.CSTORAGE_ID) Then
 
                     Dim loRead As R_StorageCommon.R_ReadResult
 
-                    loRead = R_Storage.R_StorageUtility.ReadFile(New R_StorageCommon.R_ReadParameter With {.StorageId = DTO.CSTORAGE_ID}, "R_StorageConnectionString")
+                    loRead = R_Storage.R_StorageUtility.ReadFile(New R_StorageCommon.R_ReadParameter With {.StorageId = loOrderPhoto.CSTORAGE_ID}, "R_StorageConnectionString")
 
                     If loRead IsNot Nothing Then
                         lobyte = loRead.Data
@@ -1910,7 +1910,7 @@ Public Class OrderingSystemCLS
         Dim loConn As DbConnection = loDb.GetConnection("")
         Dim lcQuery As String
 
-        Dim loQueryVendor As List(Of getTransactionStatusListDTO) = New List(Of getTransactionStatusListDTO)
+        Dim loResult As List(Of getTransactionStatusListDTO) = New List(Of getTransactionStatusListDTO)
 
         Try
 
@@ -1918,7 +1918,7 @@ Public Class OrderingSystemCLS
 
             lcQuery = "EXECUTE RSP_OS_GET_TRANSACTION_STATUS_LIST"
             Try
-                loQueryVendor = loDb.SqlExecObjectQuery(Of getTransactionStatusListDTO)(lcQuery, loConn, False)
+                loResult = loDb.SqlExecObjectQuery(Of getTransactionStatusListDTO)(lcQuery, loConn, False)
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
@@ -1945,7 +1945,7 @@ Public Class OrderingSystemCLS
             End If
         End Try
         loEx.ThrowExceptionIfErrors()
-        Return loQueryVendor
+        Return loResult
 
     End Function
 
