@@ -64,10 +64,10 @@ Namespace Controllers
             Dim loEx As New R_Exception()
             Dim loRtn As New DetailResultDTO()
 
-            Dim Cls As New paymentEmailCLS()
+            Dim loEmailCls As New paymentEmailCLS()
             Try
 
-                loRtn = Cls.getBookingInfoJokul(poPar)
+                loRtn = loEmailCls.getBookingInfoJokul(poPar)
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
@@ -82,14 +82,14 @@ Namespace Controllers
             Dim loConfigResult As New CONFIG_JOKUL_ResultDTO()
 
 
-            Dim cls As New JokulCLS()
+            Dim loCls As New JokulCLS()
             Dim loParam As New CONFIG_JOKUL_DTO()
             Dim loCredential As New DOKU_CREDENTIAL_DTO()
 
             Try
                 loParam.CPROPERTY_ID = poPar
 
-                loConfigResult = cls.GetPropertyConfigJokul(loParam)
+                loConfigResult = loCls.GetPropertyConfigJokul(loParam)
 
                 loCredential.CCLIENT_ID = loConfigResult.CCLIENT_ID
                 loCredential.CCLIENT_SECRET_KEY = loConfigResult.CCLIENT_SECRET_KEY
@@ -118,7 +118,7 @@ Namespace Controllers
         Public Function tesSendMail(<FromBody()> ByVal poParam As PaymentDTO)
             Dim loCls As New JokulCLS()
             Dim loEx As New R_Exception()
-            Dim Cls As New paymentEmailCLS()
+            Dim loEmailCls As New paymentEmailCLS()
             Dim loparam As New paymentEmailDTO
             Dim loCredential As New DOKU_CREDENTIAL_DTO()
 
@@ -135,7 +135,7 @@ Namespace Controllers
                 loparam.CMEMBER_ID = ""
                 loparam.CAMOUNT = CStr(poParam.IAMOUNT)
                 loparam.CGUID = poParam.CREF_NO
-                Cls.paymentEmailSuccess(loparam)
+                loEmailCls.paymentEmailSuccess(loparam)
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
@@ -148,10 +148,10 @@ Namespace Controllers
         <HttpPost()>
         Public Function MailCreateReservation(<FromBody()> ByVal poParam As paymentEmailDTO)
             Dim loEx As New R_Exception()
-            Dim loRtn As New paymentEmailCLS()
+            Dim loEmailCls As New paymentEmailCLS()
 
             Try
-                loRtn.paymentEmail(poParam)
+                loEmailCls.paymentEmail(poParam)
             Catch ex As Exception
                 loEx.Add(ex)
             End Try
