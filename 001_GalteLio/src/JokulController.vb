@@ -29,8 +29,8 @@ Public Class JokulController
         Dim lcAmount As String = "0"
         Dim lcReqId As String = ""
         Dim GET_PAYMENT_REQUEST_JOKUL_ResultDTO As New GET_PAYMENT_REQUEST_JOKUL_ResultDTO
-        Dim loGetBorInfoResult As New DetailResultDTO
-        Dim loGetBorInfoParam As New DetailDTO
+        Dim loBookingInfoResult As New DetailResultDTO
+        Dim loBookingInfoParam As New DetailDTO
         Dim loStream As Stream = Request.InputStream
         loStream.Seek(0, System.IO.SeekOrigin.Begin)
         Dim lcBody As String = (New System.IO.StreamReader(loStream)).ReadToEnd()
@@ -45,15 +45,15 @@ Public Class JokulController
                 lcReqId = poParam.transaction.original_request_id
             End If
 
-            loGetBorInfoParam.CREQUEST_ID = lcReqId
-            loGetBorInfoResult = loEmail.getBookingInfoJokul(loGetBorInfoParam)
-            loCredential = getCredential(loGetBorInfoResult.CPROPERTY_ID)
+            loBookingInfoParam.CREQUEST_ID = lcReqId
+            loBookingInfoResult = loEmail.getBookingInfoJokul(loBookingInfoParam)
+            loCredential = getCredential(loBookingInfoResult.CPROPERTY_ID)
 
-            loJokul.JokulNotify(loGetBorInfoResult.CTENANT_ID, poParam, loNotifHead, lcBody, loCredential)
+            loJokul.JokulNotify(loBookingInfoResult.CTENANT_ID, poParam, loNotifHead, lcBody, loCredential)
             If poParam.transaction IsNot Nothing AndAlso poParam.transaction.status IsNot Nothing Then
                 If poParam.transaction.status = "SUCCESS" Then
                     loParamEmail.CURL_JOKUL = ""
-                    loParamEmail.CCOMPANY_ID = loGetBorInfoResult.CPROPERTY_ID
+                    loParamEmail.CCOMPANY_ID = loBookingInfoResult.CPROPERTY_ID
                     loParamEmail.CDRIVING_RANGE_CODE = ""
                     loParamEmail.CAGENT_CODE = ""
                     loParamEmail.CLANGUAGE_ID = loCredential.CLANGUAGE_ID
