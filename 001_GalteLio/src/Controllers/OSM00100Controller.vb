@@ -9,16 +9,16 @@ Namespace Controllers
         <Route("getVendorList")>
         <OverrideAuthorization>
         Public Function getVendorList(poPar As getVendorListDTO) As List(Of getVendorListResultDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New List(Of getVendorListResultDTO)
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getVendorList(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
@@ -26,48 +26,48 @@ Namespace Controllers
         <Route("getVendorDetail")>
         <OverrideAuthorization>
         Public Function getVendorDetail(poPar As getVendorDetailDTO) As getVendorDetailResultDTO
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New getVendorDetailResultDTO
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getVendorDetail(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
         <HttpPost>
         <Route("getVendorUserList")>
         Public Function getVendorUserList(poPar As getVendorUserListDTO) As List(Of getVendorUserListResultDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New List(Of getVendorUserListResultDTO)
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getVendorUserList(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
         <HttpPost>
         <Route("getVendorUserDetail")>
         Public Function getVendorUserDetail(poPar As getVendorUserDetailDTO) As getVendorUserDetailResultDTO
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New getVendorUserDetailResultDTO
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getVendorUserDetail(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
@@ -75,16 +75,16 @@ Namespace Controllers
         <Route("OsUserLogin")>
         <OverrideAuthorization>
         Public Function OsUserLogin(poPar As OsUserLoginDTO) As OsUserLoginResultDTO
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New OsUserLoginResultDTO
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.OsUserLogin(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
@@ -92,16 +92,16 @@ Namespace Controllers
         <Route("OsValidateVendorAvailability")>
         <OverrideAuthorization>
         Public Function OsValidateVendorAvailability(poPar As OsValidateVendorAvailabilityDTO) As OsValidateVendorAvailabilityResultDTO
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New OsValidateVendorAvailabilityResultDTO
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.OsValidateVendorAvailability(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 

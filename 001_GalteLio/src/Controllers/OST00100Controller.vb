@@ -9,16 +9,16 @@ Namespace Controllers
         <Route("getVendorOrderList")>
         <OverrideAuthorization>
         Public Function getVendorOrderList(poPar As getVendorOrderListDTO) As List(Of getVendorOrderListResultDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New List(Of getVendorOrderListResultDTO)
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getVendorOrderList(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
@@ -26,16 +26,16 @@ Namespace Controllers
         <Route("getTenantOrderList")>
         <OverrideAuthorization>
         Public Function getTenantOrderList(poPar As getTenantOrderListDTO) As List(Of getTenantOrderListResultDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New List(Of getTenantOrderListResultDTO)
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getTenantOrderList(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
@@ -43,31 +43,31 @@ Namespace Controllers
         <Route("acceptOrder")>
         <OverrideAuthorization>
         Public Sub acceptOrder(poPar As acceptOrderDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loCls As New OrderingSystemCLS()
             Try
                 loCls.acceptOrder(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
         End Sub
 
         <HttpPost>
         <Route("getExpectedDeliveryTimeList")>
         <OverrideAuthorization>
         Public Function getExpectedDeliveryTimeList(poPar As getExpectedDeliveryTimeListDTO) As List(Of getExpectedDeliveryTimeListResultDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New List(Of getExpectedDeliveryTimeListResultDTO)
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getExpectedDeliveryTimeList(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
@@ -75,16 +75,16 @@ Namespace Controllers
         <Route("getOrderDetail")>
         <OverrideAuthorization>
         Public Function getOrderDetail(poPar As getOrderDetailDTO) As getOrderDetailResultDTO
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New getOrderDetailResultDTO
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getOrderDetail(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
@@ -92,77 +92,77 @@ Namespace Controllers
         <Route("insertOrder")>
         <OverrideAuthorization>
         Public Sub insertOrder(poPar As insertOrderDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loCls As New OrderingSystemCLS()
             Try
                 loCls.insertOrder(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
         End Sub
 
         <HttpPost>
         <Route("cancelOrder")>
         <OverrideAuthorization>
         Public Sub cancelOrder(poPar As cancelOrderDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loCls As New OrderingSystemCLS()
             Try
                 loCls.cancelOrder(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
         End Sub
 
         <HttpPost>
         <Route("deliverOrder")>
         <OverrideAuthorization>
         Public Sub deliverOrder(poPar As deliverOrderDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loCls As New OrderingSystemCLS()
             Try
                 loCls.deliverOrder(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
         End Sub
 
         <HttpPost>
         <Route("getAvailableVendorList")>
         <OverrideAuthorization>
         Public Function getAvailableVendorList(poPar As getAvailableVendorListDTO) As List(Of getAvailableVendorListResultDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New List(Of getAvailableVendorListResultDTO)
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getAvailableVendorList(poPar)
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
 
         <HttpPost>
         <Route("getTransactionStatusList")>
         Public Function getTransactionStatusList() As List(Of getTransactionStatusListDTO)
-            Dim lcErr As New R_Common.R_Exception
+            Dim loEx As New R_Common.R_Exception
             Dim loResult As New List(Of getTransactionStatusListDTO)
             Dim loCls As New OrderingSystemCLS()
             Try
                 loResult = loCls.getTransactionStatusList()
             Catch ex As Exception
-                lcErr.Add(ex)
+                loEx.Add(ex)
             End Try
 
-            lcErr.ThrowExceptionIfErrors()
+            loEx.ThrowExceptionIfErrors()
             Return loResult
         End Function
     End Class
