@@ -1,4 +1,4 @@
--- Tables of 002_RStorage (R_StorageUtility): the stored files and each company's storage setup.
+-- Tables of R_Storage (R_StorageUtility): the stored files and each company's storage setup.
 -- Plain SQLite DDL.
 
 -- One stored file. CSTORAGE_TYPE: '0' database (the bytes in ODATA), '1' cloud
