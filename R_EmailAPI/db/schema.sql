@@ -1,4 +1,4 @@
--- Tables of 003_REmailAPI (R_SendAPI): the e-mail outbox and its attachment and embedded rows.
+-- Tables of R_EmailAPI (R_SendAPI): the e-mail outbox and its attachment and embedded rows.
 -- Plain SQLite DDL; values always go in as parameters or through R_SendAPI's own SQL.
 
 -- One mail to send. CSTATUS: '00' waiting, '01' taken by a run on CPROCESS_DATE (yyyyMMdd).
