@@ -6,7 +6,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 ROOT=$(pwd)
 RUN=$ROOT/run
-APP=$ROOT/001_GalteLio/src
+APP=$ROOT/GalteLio/src
 
 stop() {
   for f in "$RUN"/*.pid; do

@@ -49,7 +49,7 @@ Public Class TestApp
 
     Public Shared Function RepoRoot() As String
         Dim lcDir = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(lcDir, "001_GalteLio"))
+        Do Until Directory.Exists(Path.Combine(lcDir, "GalteLio"))
             lcDir = Path.GetDirectoryName(lcDir.TrimEnd(Path.DirectorySeparatorChar))
         Loop
         Return lcDir
